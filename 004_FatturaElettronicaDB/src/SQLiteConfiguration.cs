@@ -1,4 +1,7 @@
+using System.Data.Common;
 using System.Data.Entity;
+using System.Data.Entity.Core.EntityClient;
+using System.Data.Entity.Infrastructure;
 
 using System.Data.Entity.Core.Common;
 using System.Data.SQLite;
@@ -14,6 +17,20 @@ namespace FatturaElettronicaDB
             SetProviderFactory("System.Data.SQLite", SQLiteFactory.Instance);
             SetProviderFactory("System.Data.SQLite.EF6", SQLiteProviderFactory.Instance);
             SetProviderServices("System.Data.SQLite", (DbProviderServices)SQLiteProviderFactory.Instance.GetService(typeof(DbProviderServices)));
+            // The netstandard build of SQLiteConnection does not name its factory, so EF is told it.
+            SetProviderFactoryResolver(new SQLiteFactoryResolver());
+        }
+    }
+
+    public class SQLiteFactoryResolver : IDbProviderFactoryResolver
+    {
+        public DbProviderFactory ResolveProviderFactory(DbConnection connection)
+        {
+            if (connection is SQLiteConnection)
+                return SQLiteFactory.Instance;
+            if (connection is EntityConnection)
+                return EntityProviderFactory.Instance;
+            return null;
         }
     }
 }

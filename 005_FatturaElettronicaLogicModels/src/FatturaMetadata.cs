@@ -527,20 +527,20 @@ namespace FatturaElettronicaLogic.Models
         }
 
         /// <summary>
-        /// Maps remote status to exactly one visible icon; unknown statuses hide all three. Inviata
-        /// counts as an error icon and ErrVoid/ErrPAEstera as OK, and these mappings should be kept
-        /// as they are.
+        /// Maps remote status to exactly one visible icon; unknown statuses hide all three. States
+        /// still in progress show the alert icon, a sent invoice with no outcome yet and the failed
+        /// ones the error icon, the delivered, accepted and received ones the OK icon.
         /// </summary>
         private void elaboraStatoFatturaAruba()
         {
             switch (StatoFatturaAruba.Status)
             {
-                case InvoiceStatus.DaElaborare:
+                case InvoiceStatus.Sospesa:
                     OkVisible = false;
                     AlertVisible = true;
                     ErrorVisible = false;
                     break;
-                case InvoiceStatus.InElaborazione:
+                case InvoiceStatus.PresaInCarico:
                     OkVisible = false;
                     AlertVisible = true;
                     ErrorVisible = false;
@@ -550,47 +550,47 @@ namespace FatturaElettronicaLogic.Models
                     AlertVisible = false;
                     ErrorVisible = true;
                     break;
-                case InvoiceStatus.ErrInterno:
+                case InvoiceStatus.ErroreElaborazione:
                     OkVisible = false;
                     AlertVisible = true;
                     ErrorVisible = false;
                     break;
-                case InvoiceStatus.ErrFatturaDup:
+                case InvoiceStatus.Scartata:
                     OkVisible = false;
                     AlertVisible = false;
                     ErrorVisible = true;
                     break;
-                case InvoiceStatus.ErrFormatoNonValido:
+                case InvoiceStatus.Rifiutata:
                     OkVisible = false;
                     AlertVisible = false;
                     ErrorVisible = true;
                     break;
-                case InvoiceStatus.ErrFirmaNonValida:
+                case InvoiceStatus.NonConsegnata:
                     OkVisible = false;
                     AlertVisible = false;
                     ErrorVisible = true;
                     break;
-                case InvoiceStatus.ErrVoid:
+                case InvoiceStatus.Consegnata:
                     OkVisible = true;
                     AlertVisible = false;
                     ErrorVisible = false;
                     break;
-                case InvoiceStatus.ErrPAEstera:
+                case InvoiceStatus.Accettata:
                     OkVisible = true;
                     AlertVisible = false;
                     ErrorVisible = false;
                     break;
-                case InvoiceStatus.ErrConservazione:
+                case InvoiceStatus.RecapitoImpossibile:
                     OkVisible = false;
                     AlertVisible = false;
                     ErrorVisible = true;
                     break;
-                case InvoiceStatus.InConservazione:
+                case InvoiceStatus.DecorrenzaTermini:
                     OkVisible = true;
                     AlertVisible = false;
                     ErrorVisible = false;
                     break;
-                case InvoiceStatus.Conservata:
+                case InvoiceStatus.Ricevuta:
                     OkVisible = true;
                     AlertVisible = false;
                     ErrorVisible = false;

@@ -751,10 +751,13 @@ namespace FatturaElettronicaCommon
 
         /// <summary>
         /// Called only right after a folder is created, so an existing folder keeps whatever
-        /// permissions it already has.
+        /// permissions it already has. Folder ACLs exist only on Windows; elsewhere the folder
+        /// keeps the permissions it was made with.
         /// </summary>
         private static void grantAccess(string fullPath)
         {
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+                return;
             DirectoryInfo dInfo = new DirectoryInfo(fullPath);
             DirectorySecurity dSecurity = dInfo.GetAccessControl();
             // PropagationFlags.InheritOnly means the Modify right for Authenticated Users applies

@@ -2,6 +2,8 @@ using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
 using System.ComponentModel.DataAnnotations.Schema;
 using System.Data.Linq.Mapping;
+using TableAttribute = System.Data.Linq.Mapping.TableAttribute;
+using ColumnAttribute = System.Data.Linq.Mapping.ColumnAttribute;
 
 namespace FatturaElettronicaDB.Model
 {
