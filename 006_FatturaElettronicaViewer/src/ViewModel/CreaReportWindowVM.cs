@@ -41,7 +41,7 @@ namespace FatturaElettronicaViewer.ViewModel
         private bool _panelPreviewVisibile;
         private bool _panelFiltroVisibile = true;
 
-        private StatoFattura _filtroInviateRicevute = StatoFattura.Fattura;
+        private StatoFattura _filtroInviateRicevute = StatoFattura.Inviata;
         private readonly IList<StatoFatturaFiltro> _statiFattureFiltro;
         private StatoFatturaFiltro _statoFatturaFiltroSel;
         private IList<String> _campiOrdinamento;
@@ -68,7 +68,7 @@ namespace FatturaElettronicaViewer.ViewModel
             // The list of status choices is built once from the enum values, so a new enum member
             // shows up in the filter with no further change.
             _statiFattureFiltro = Enum.GetValues(typeof(StatoFatturaFiltro)).Cast<StatoFatturaFiltro>().ToList();
-            _statoFatturaFiltroSel = StatoFatturaFiltro.Non_Consegnata;
+            _statoFatturaFiltroSel = StatoFatturaFiltro.NonRecapitabili;
             initCampiOrdinamento();
 
             _logic = new FatturaLogic(this);
@@ -122,11 +122,11 @@ namespace FatturaElettronicaViewer.ViewModel
                 _filtroInviateRicevute = value;
 
                 // Received invoices have no status choice, because StatiFattureFiltroVisibile is
-                // false for them. Resetting to Non_Consegnata keeps a hidden status from narrowing
+                // false for them. Resetting to NonRecapitabili keeps a hidden status from narrowing
                 // the report.
                 if (value == StatoFattura.Ricevuta)
                 {
-                    StatoFatturaFiltroSel = StatoFatturaFiltro.Non_Consegnata;
+                    StatoFatturaFiltroSel = StatoFatturaFiltro.NonRecapitabili;
                 }
 
                 RaisePropertyChanged(() => FiltroInviateRicevute);
@@ -167,7 +167,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
         public bool StatiFattureFiltroVisibile
         {
-            get { return _filtroInviateRicevute == StatoFattura.Fattura; }
+            get { return _filtroInviateRicevute == StatoFattura.Inviata; }
         }
 
         public IList<string> CampiOrdinamento
@@ -279,7 +279,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
         public string LabelRicezione
         {
-            get { return _filtroInviateRicevute == StatoFattura.Fattura ? "Data Ricezione SdI:" : "Data Ricezione:"; }
+            get { return _filtroInviateRicevute == StatoFattura.Inviata ? "Data Ricezione SdI:" : "Data Ricezione:"; }
         }
 
         public string FiltroDataInvRicInizio
@@ -304,7 +304,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
         public bool FiltroDataInvRicVisibile
         {
-            get { return _statoFatturaFiltroSel != StatoFatturaFiltro.Consegnata; }
+            get { return _statoFatturaFiltroSel != StatoFatturaFiltro.Consegnate; }
         }
 
         public string FiltroDataConsegnaInizio
@@ -332,9 +332,9 @@ namespace FatturaElettronicaViewer.ViewModel
             get
             {
                 // The delivery date filter is shown only for sent invoices whose status is
-                // Entrambe or Non_Consegnata.
-                return _filtroInviateRicevute == StatoFattura.Fattura
-                    && (_statoFatturaFiltroSel == StatoFatturaFiltro.Entrambe || _statoFatturaFiltroSel == StatoFatturaFiltro.Non_Consegnata);
+                // Tutte or NonRecapitabili.
+                return _filtroInviateRicevute == StatoFattura.Inviata
+                    && (_statoFatturaFiltroSel == StatoFatturaFiltro.Tutte || _statoFatturaFiltroSel == StatoFatturaFiltro.NonRecapitabili);
             }
         }
 
@@ -511,9 +511,9 @@ namespace FatturaElettronicaViewer.ViewModel
             // Each branch limits the sort options to the dates the chosen status has, hides the
             // unused sort fields and sets them to empty. The order is Data Documento first, then
             // the receipt date, then Numero Documento, and the delivery date last when it exists.
-            if (_filtroInviateRicevute == StatoFattura.Fattura)
+            if (_filtroInviateRicevute == StatoFattura.Inviata)
             {
-                if (_statoFatturaFiltroSel == StatoFatturaFiltro.Consegnata)
+                if (_statoFatturaFiltroSel == StatoFatturaFiltro.Consegnate)
                 {
                     _campiOrdinamento = new List<String>() { "Data Documento", "Numero Documento" };
                     // CampiOrdinamento is raised before the selected fields are set, so the bound
@@ -528,7 +528,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     CampoOrdinamento3 = string.Empty;
                     CampoOrdinamento4 = string.Empty;
                 }
-                else if (_statoFatturaFiltroSel == StatoFatturaFiltro.Da_Consegnare || _statoFatturaFiltroSel == StatoFatturaFiltro.Scartata)
+                else if (_statoFatturaFiltroSel == StatoFatturaFiltro.AttesaSDI || _statoFatturaFiltroSel == StatoFatturaFiltro.ConErrore)
                 {
                     _campiOrdinamento = new List<String>() { "Data Documento", "Numero Documento", "Data Ricezione SdI" };
                     RaisePropertyChanged(() => CampiOrdinamento);

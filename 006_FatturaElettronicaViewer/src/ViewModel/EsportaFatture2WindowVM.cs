@@ -57,9 +57,9 @@ namespace FatturaElettronicaViewer.ViewModel
             set
             {
                 _filtroInviateRicevute = value;
-                // Archived invoices have no delivery-state filter, so the selection is reset to
+                // The third choice (DaInviare) has no delivery-state filter, so the selection is reset to
                 // Tutte before the visibility properties below are re-evaluated.
-                if (value == StatoFattura.Archiviata)
+                if (value == StatoFattura.DaInviare)
                     StatoFatturaFiltroSel = StatoFatturaFiltro.Tutte;
                 // LabelRicezione and both visibility flags depend on this field, so they must be
                 // re-raised here or the bound controls keep stale state.
@@ -158,7 +158,7 @@ namespace FatturaElettronicaViewer.ViewModel
         /// <summary>
         /// The send/receive date range is hidden only when NonAccettate is selected.
         /// </summary>
-        public bool FiltroDataInvRicVisibile { get => _statoFatturaFiltroSel != StatoFatturaFiltro.NonAccettate; }
+        public bool FiltroDataInvRicVisibile { get => _statoFatturaFiltroSel != StatoFatturaFiltro.ConErrore; }
 
 
         private string _filtroDataConsegnaInizio;
@@ -234,7 +234,7 @@ namespace FatturaElettronicaViewer.ViewModel
         /// </summary>
         private void initFiltri()
         {
-            if (_statoFattura == StatoFattura.Emessa)
+            if (_statoFattura == StatoFattura.Inviata)
             {
                 // Issued invoices filter by document date; the other branches filter by
                 // send/receive date instead.
@@ -242,9 +242,9 @@ namespace FatturaElettronicaViewer.ViewModel
                 FiltroDataDocumentoFine = new DateTime(_anno, _mese, DateTime.DaysInMonth(_anno, _mese)).ToString("dd/MM/yyyy");
 
                 // Set through the fields rather than the properties, so no change notifications
-                // are raised and the Archiviata reset of the state filter does not run.
-                _filtroInviateRicevute = StatoFattura.Emessa;
-                _statoFatturaFiltroSel = StatoFatturaFiltro.NonAccettate;
+                // are raised and the DaInviare reset of the state filter does not run.
+                _filtroInviateRicevute = StatoFattura.Inviata;
+                _statoFatturaFiltroSel = StatoFatturaFiltro.ConErrore;
             }
             else if (_statoFattura == StatoFattura.Ricevuta)
             {
@@ -258,7 +258,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 FiltroDataInvRicInizio = new DateTime(_anno, _mese, 1).ToString("dd/MM/yyyy");
                 FiltroDataInvRicFine = new DateTime(_anno, _mese, DateTime.DaysInMonth(_anno, _mese)).ToString("dd/MM/yyyy");
 
-                _filtroInviateRicevute = StatoFattura.Archiviata;
+                _filtroInviateRicevute = StatoFattura.DaInviare;
             }
         }
 

@@ -113,11 +113,11 @@ namespace FatturaElettronicaViewer.ViewModel
                         statoFattura = "Da Inviare";
                         break;
 
-                    case StatoFattura.Inviate:
+                    case StatoFattura.Inviata:
                         statoFattura = "Inviate";
                         break;
 
-                    case StatoFattura.Ricevute:
+                    case StatoFattura.Ricevuta:
                         statoFattura = "Ricevute";
                         break;
                 }
@@ -257,7 +257,7 @@ namespace FatturaElettronicaViewer.ViewModel
             {
                 // The pending-SDI option only applies to the sent list. It is shown only for that
                 // state.
-                return _statoFattura == StatoFattura.Inviate;
+                return _statoFattura == StatoFattura.Inviata;
             }
         }
 
@@ -282,7 +282,7 @@ namespace FatturaElettronicaViewer.ViewModel
             get
             {
                 // The receipt-date option only applies to the received list.
-                return _statoFattura == StatoFattura.Ricevute;
+                return _statoFattura == StatoFattura.Ricevuta;
             }
         }
 
@@ -364,11 +364,11 @@ namespace FatturaElettronicaViewer.ViewModel
                         index = 0;
                         break;
 
-                    case FatturaElettronicaLogic.Models.StatoFattura.Inviate:
+                    case FatturaElettronicaLogic.Models.StatoFattura.Inviata:
                         index = 1;
                         break;
 
-                    case FatturaElettronicaLogic.Models.StatoFattura.Ricevute:
+                    case FatturaElettronicaLogic.Models.StatoFattura.Ricevuta:
                         index = 2;
                         break;
                 }
@@ -390,11 +390,11 @@ namespace FatturaElettronicaViewer.ViewModel
                         break;
 
                     case 1:
-                        StatoFattura = FatturaElettronicaLogic.Models.StatoFattura.Inviate;
+                        StatoFattura = FatturaElettronicaLogic.Models.StatoFattura.Inviata;
                         break;
 
                     case 2:
-                        StatoFattura = FatturaElettronicaLogic.Models.StatoFattura.Ricevute;
+                        StatoFattura = FatturaElettronicaLogic.Models.StatoFattura.Ricevuta;
                         break;
                 }
             }
@@ -469,11 +469,11 @@ namespace FatturaElettronicaViewer.ViewModel
             // the dialog starts on the Desktop.
             switch(_statoFattura)
             {
-                case StatoFattura.Inviate:
+                case StatoFattura.Inviata:
                     pathCartella = _profiloUtente.PathFattureInviateEsporta;
                     break;
 
-                case StatoFattura.Ricevute:
+                case StatoFattura.Ricevuta:
                     pathCartella = _profiloUtente.PathFattureRicevuteEsporta;
                     break;
             }
@@ -534,12 +534,12 @@ namespace FatturaElettronicaViewer.ViewModel
                     nomeFile = "DaInviare";
                     break;
 
-                case StatoFattura.Inviate:
+                case StatoFattura.Inviata:
                     nomeFile = "Inviate";
                     pathCartella = _profiloUtente.PathFattureInviateEsporta;
                     break;
 
-                case StatoFattura.Ricevute:
+                case StatoFattura.Ricevuta:
                     nomeFile = "Ricevuta";
                     pathCartella = _profiloUtente.PathFattureRicevuteEsporta;
                     break;
@@ -737,7 +737,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     fatture = _fattureDaInviare.Where(f => f.Mese == MeseSelezionato + 1).ToList();
                     break;
 
-                case StatoFattura.Inviate:
+                case StatoFattura.Inviata:
                     // Faccio ripartire la lista ogni volta perche' la recupero solo delle date richieste
                     try
                     {
@@ -754,7 +754,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
                     break;
 
-                case StatoFattura.Ricevute:
+                case StatoFattura.Ricevuta:
                     // Faccio ripartire la lista ogni volta perche' la recupero solo delle date richieste
                     try
                     {
@@ -777,17 +777,17 @@ namespace FatturaElettronicaViewer.ViewModel
             if (IncludiAttesaSDI)
             {
                 // To-send invoices always pass, whatever their delivery status. With
-                // IncludiAttesaSDI on, AttesaSdiRc is also allowed alongside the statuses of the
-                // branch below.
-                fatture = fatture.Where(f => f.StatoFattura == StatoFattura.DaInviare || f.StatoFatturaAruba.Status == InvoiceStatus.AttesaSdiRc || f.StatoFatturaAruba.Status == InvoiceStatus.Inviata || f.StatoFatturaAruba.Status == InvoiceStatus.InviataManuale || 
-                    f.StatoFatturaAruba.Status == InvoiceStatus.InviataMancataConsegna || f.StatoFatturaAruba.Status == InvoiceStatus.RicevutaScartata || f.StatoFatturaAruba.Status == InvoiceStatus.RicevutaConsegnata || f.StatoFatturaAruba.Status == InvoiceStatus.Inoltrata).ToList();
+                // IncludiAttesaSDI on, the states still waiting for SDI (Sospesa, PresaInCarico)
+                // are also allowed alongside the statuses of the branch below.
+                fatture = fatture.Where(f => f.StatoFattura == StatoFattura.DaInviare || f.StatoFatturaAruba.Status == InvoiceStatus.Sospesa || f.StatoFatturaAruba.Status == InvoiceStatus.PresaInCarico || f.StatoFatturaAruba.Status == InvoiceStatus.Inviata || 
+                    f.StatoFatturaAruba.Status == InvoiceStatus.NonConsegnata || f.StatoFatturaAruba.Status == InvoiceStatus.RecapitoImpossibile || f.StatoFatturaAruba.Status == InvoiceStatus.Scartata || f.StatoFatturaAruba.Status == InvoiceStatus.Rifiutata || f.StatoFatturaAruba.Status == InvoiceStatus.Consegnata || f.StatoFatturaAruba.Status == InvoiceStatus.Accettata || f.StatoFatturaAruba.Status == InvoiceStatus.DecorrenzaTermini || f.StatoFatturaAruba.Status == InvoiceStatus.Ricevuta).ToList();
             }
             else
             {
                 // Only invoices in one of these delivery statuses are shown. Any status not listed
-                // is dropped, including AttesaSdiRc unless the option above is on.
-                fatture = fatture.Where(f => f.StatoFattura == StatoFattura.DaInviare || f.StatoFatturaAruba.Status == InvoiceStatus.Inviata || f.StatoFatturaAruba.Status == InvoiceStatus.InviataManuale || f.StatoFatturaAruba.Status == InvoiceStatus.InviataMancataConsegna ||
-                    f.StatoFatturaAruba.Status == InvoiceStatus.RicevutaScartata || f.StatoFatturaAruba.Status == InvoiceStatus.RicevutaConsegnata || f.StatoFatturaAruba.Status == InvoiceStatus.Inoltrata).ToList();
+                // is dropped, including Sospesa and PresaInCarico unless the option above is on.
+                fatture = fatture.Where(f => f.StatoFattura == StatoFattura.DaInviare || f.StatoFatturaAruba.Status == InvoiceStatus.Inviata || f.StatoFatturaAruba.Status == InvoiceStatus.NonConsegnata || f.StatoFatturaAruba.Status == InvoiceStatus.RecapitoImpossibile ||
+                    f.StatoFatturaAruba.Status == InvoiceStatus.Scartata || f.StatoFatturaAruba.Status == InvoiceStatus.Rifiutata || f.StatoFatturaAruba.Status == InvoiceStatus.Consegnata || f.StatoFatturaAruba.Status == InvoiceStatus.Accettata || f.StatoFatturaAruba.Status == InvoiceStatus.DecorrenzaTermini || f.StatoFatturaAruba.Status == InvoiceStatus.Ricevuta).ToList();
             }
 
             // Filtro di ricerca

@@ -69,12 +69,12 @@ namespace FatturaElettronicaViewer.ViewModel
             InitializeEventsHandlers();
 
             _tipiPreview = Enum.GetValues(typeof(TipoPreview)).Cast<TipoPreview>().ToList();
-            _tipoPreview = TipoPreview.Associazione;
+            _tipoPreview = TipoPreview.Default;
 
             _statiFattureFiltro = Enum.GetValues(typeof(StatoFatturaFiltro)).Cast<StatoFatturaFiltro>().ToList();
-            _statoFatturaFiltroSel = StatoFatturaFiltro.Tutti;
+            _statoFatturaFiltroSel = StatoFatturaFiltro.Tutte;
             _statiFattureRicevuteFiltro = Enum.GetValues(typeof(StatoFatturaRicevutaFiltro)).Cast<StatoFatturaRicevutaFiltro>().ToList();
-            _statoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutti;
+            _statoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutte;
 
             this.ListaProfili = new ObservableCollection<MenuItem>();
 
@@ -331,8 +331,8 @@ namespace FatturaElettronicaViewer.ViewModel
             switch (_profiloSlezionato.TipoItem)
             {
                 case TipoMenuItem.DaInviare: sf = StatoFattura.DaInviare; break;
-                case TipoMenuItem.Inviate: sf = StatoFattura.Inviate; break;
-                case TipoMenuItem.Ricevute: sf = StatoFattura.Ricevute; break;
+                case TipoMenuItem.Inviate: sf = StatoFattura.Inviata; break;
+                case TipoMenuItem.Ricevute: sf = StatoFattura.Ricevuta; break;
             }
 
             Window win = new EsportaFattureWindow(_profiloSlezionato.ProfiloUtente, AnnoSelezionato, MeseSelezionato, sf);
@@ -464,7 +464,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     writer.Close();
                 }
                 string transformFilename = "FoglioStileAssoSoftware.xsl";
-                if (_tipoPreview == TipoPreview.Associazione)
+                if (_tipoPreview == TipoPreview.Default)
                 {
                     transformFilename = "FoglioStileAssoSoftware.xsl";
                     FatturaGlobal.ASWParseFattXmlFile(Path.Combine(FatturaGlobal.TempPath, "TempPreview.xml"));
@@ -861,8 +861,8 @@ namespace FatturaElettronicaViewer.ViewModel
                         StatiFattureFiltroVisibile = false;
                         StatiFattureRicevuteFiltroVisibile = false;
                     }
-                    StatoFatturaFiltroSel = StatoFatturaFiltro.Tutti;
-                    StatoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutti;
+                    StatoFatturaFiltroSel = StatoFatturaFiltro.Tutte;
+                    StatoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutte;
                     caricaFatture();
                 }
                 RaisePropertyChanged(PROP_ProfiloSelezionato);
@@ -983,7 +983,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 _fatturaSelezionata = value;
                 // Each new selection returns the preview to the association stylesheet. If the
                 // style changes, the TipoPreview setter loads the preview as well.
-                TipoPreview = TipoPreview.Associazione;
+                TipoPreview = TipoPreview.Default;
                 if (_fatturaSelezionata != null)
                 {
                     caricaPreviewFattura();
@@ -1674,8 +1674,8 @@ namespace FatturaElettronicaViewer.ViewModel
                 StatiFattureFiltroVisibile = false;
                 StatiFattureRicevuteFiltroVisibile = false;
             }
-            StatoFatturaFiltroSel = StatoFatturaFiltro.Tutti;
-            StatoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutti;
+            StatoFatturaFiltroSel = StatoFatturaFiltro.Tutte;
+            StatoFatturaRicevutaFiltroSel = StatoFatturaRicevutaFiltro.Tutte;
             caricaFatture();
         }
 
@@ -2036,7 +2036,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 writer.Close();
             }
             string transformFilename = "FoglioStileAssoSoftware.xsl";
-            if (_tipoPreview == TipoPreview.Associazione)
+            if (_tipoPreview == TipoPreview.Default)
             {
                 transformFilename = "FoglioStileAssoSoftware.xsl";
                 // Runs after the XML is written and before it is read back, so whatever it does to
@@ -2104,21 +2104,21 @@ namespace FatturaElettronicaViewer.ViewModel
             // invoice's month.
             var mese = _meseSelezionato == 0 || fatt.Mese == _meseSelezionato;
             var stato = true;
-            // Each status filter groups several provider statuses. For example, SI covers
-            // inserted, processed and shipped. Tutti leaves stato true.
+            // Each status filter groups several provider statuses. For example, AttesaSDI covers
+            // suspended, taken in charge and sent. Tutte leaves stato true.
             switch (_statoFatturaFiltroSel)
             {
-                case StatoFatturaFiltro.SI:
-                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.Inseriti || fatt.StatoFatturaAruba.Status == InvoiceStatus.Elaborati || fatt.StatoFatturaAruba.Status == InvoiceStatus.Spediti);
+                case StatoFatturaFiltro.AttesaSDI:
+                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.Sospesa || fatt.StatoFatturaAruba.Status == InvoiceStatus.PresaInCarico || fatt.StatoFatturaAruba.Status == InvoiceStatus.Inviata);
                     break;
-                case StatoFatturaFiltro.NI:
-                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.Scartati || fatt.StatoFatturaAruba.Status == InvoiceStatus.Non_Presenti || fatt.StatoFatturaAruba.Status == InvoiceStatus.Ripudiati);
+                case StatoFatturaFiltro.ConErrore:
+                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.ErroreElaborazione || fatt.StatoFatturaAruba.Status == InvoiceStatus.Scartata || fatt.StatoFatturaAruba.Status == InvoiceStatus.Rifiutata);
                     break;
-                case StatoFatturaFiltro.MT:
-                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.MT || fatt.StatoFatturaAruba.Status == InvoiceStatus.Consegnati || fatt.StatoFatturaAruba.Status == InvoiceStatus.RC);
+                case StatoFatturaFiltro.Consegnate:
+                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.Consegnata || fatt.StatoFatturaAruba.Status == InvoiceStatus.Accettata || fatt.StatoFatturaAruba.Status == InvoiceStatus.DecorrenzaTermini || fatt.StatoFatturaAruba.Status == InvoiceStatus.Ricevuta);
                     break;
-                case StatoFatturaFiltro.SN:
-                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.NS || fatt.StatoFatturaAruba.Status == InvoiceStatus.NE);
+                case StatoFatturaFiltro.NonRecapitabili:
+                    stato = (fatt.StatoFatturaAruba.Status == InvoiceStatus.NonConsegnata || fatt.StatoFatturaAruba.Status == InvoiceStatus.RecapitoImpossibile);
                     break;
             }
             var statoRicevuta = true;
