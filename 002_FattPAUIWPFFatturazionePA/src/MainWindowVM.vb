@@ -36,7 +36,7 @@ Public Class MainWindowVM
     Private _btnRimuoviAllegatoEnabled As Boolean = False
     Private _selectedItem As FatturaXml = Nothing
     Private _soloDaInviare As Boolean = True
-    Private _listaFile As List(Of FatturaXml)
+    Private _listaFile As New List(Of FatturaXml)
     Private _checkAll As Boolean = False
 
 #End Region
@@ -67,7 +67,13 @@ Public Class MainWindowVM
         ' In multi-user mode the user's ini is loaded before the list, because LoadListaFile reads
         ' GlobalFattPA.IniFile.
         If MultiUtente Then
-            LoadMultiUtente()
+            ' A missing base folder or user ini is shown, and the window still opens so that the
+            ' user can choose them.
+            Try
+                LoadMultiUtente()
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Fatturazione PA")
+            End Try
         Else
             LoadListaFile()
         End If
@@ -156,23 +162,31 @@ Public Class MainWindowVM
         ThreadPool.QueueUserWorkItem(Sub(ctx)
 
                                          _respUploadOK = True
-                                         For Each f As FatturaXml In ListaFile
-                                             If f.IsChecked Then
-                                                 If f.Firmato Then
-                                                     okResp = _logic.UploadFatturaSigned(f)
-                                                 Else
-                                                     okResp = _logic.UploadFattura(f)
-                                                 End If
+                                         Try
+                                             For Each f As FatturaXml In ListaFile
+                                                 If f.IsChecked Then
+                                                     If f.Firmato Then
+                                                         okResp = _logic.UploadFatturaSigned(f)
+                                                     Else
+                                                         okResp = _logic.UploadFattura(f)
+                                                     End If
 
-                                                 ' Any checked invoice with a return code other than
-                                                 ' "0000" marks the whole batch as failed. The
-                                                 ' remaining invoices are still sent.
-                                                 If okResp.returnCode <> "0000" Then
-                                                     _respUploadOK = False
-                                                 End If
+                                                     ' Any checked invoice with a return code other than
+                                                     ' "0000" marks the whole batch as failed. The
+                                                     ' remaining invoices are still sent.
+                                                     If okResp.returnCode <> "0000" Then
+                                                         _respUploadOK = False
+                                                     End If
 
-                                             End If
-                                         Next
+                                                 End If
+                                             Next
+                                         Catch ex As Exception
+                                             ' An error the upload does not catch itself (service,
+                                             ' file) stops the batch, is logged and fails it, so the
+                                             ' waiting window is still closed.
+                                             GlobalFattPA.WriteLog(ex.Message)
+                                             _respUploadOK = False
+                                         End Try
                                          ' The waiting window must close before UploadEnding, so
                                          ' the result box is not shown behind or under the modal
                                          ' dialog.

@@ -55,11 +55,8 @@ Public Class UsersWindowVM
         If (fbd.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
 
             BasePathFatture = fbd.SelectedPath
+            FolderList = _logic.GetListOfFolders(_basePathFatture)
         End If
-
-        ' Runs even when the dialog is cancelled, so the list is rebuilt from whatever base path
-        ' is current.
-        FolderList = _logic.GetListOfFolders(_basePathFatture)
 
     End Sub
 
@@ -126,8 +123,9 @@ Public Class UsersWindowVM
         Set(value As String)
             _nomeUtente = value
 
-            ' The add button is enabled only while a non-empty name is entered.
-            BtnAggiungiEnabled = If(_nomeUtente.Length > 0, True, False)
+            ' The add button is enabled only while a non-empty name is entered and a base folder is
+            ' chosen.
+            BtnAggiungiEnabled = If(_nomeUtente.Length > 0 And BasePathFatture <> "", True, False)
 
             RaisePropertyChanged(PROP_NomeUtente)
         End Set
