@@ -76,14 +76,23 @@ Module Main
                 MsgBox(sMessage, MsgBoxStyle.Information, "Check file")
 
                 ' Opens each report with the program associated with its extension.
-                Process.Start(sReportFile)
-                Process.Start(sReportFile2)
+                OpenReport(sReportFile)
+                OpenReport(sReportFile2)
 
             Else
                 MsgBox(sMessage, MsgBoxStyle.Information, "Check file")
 
-                Process.Start(sReportFile)
+                OpenReport(sReportFile)
             End If
+        End If
+    End Sub
+
+    ' Opens a report with the desktop's handler: the shell on Windows, xdg-open elsewhere.
+    Private Sub OpenReport(ByVal sFile As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", """" & IO.Path.GetFullPath(sFile) & """")
+        Else
+            Process.Start(sFile)
         End If
     End Sub
 
