@@ -70,16 +70,16 @@ Namespace FattPaWS
         Public Property status As String
     End Class
 
-    <ServiceContract([Namespace]:="http://uploadservice.fatturapa.arubapec.it/", ConfigurationName:="FattPaWS.UploadService"), XmlSerializerFormat()>
+    <ServiceContract([Namespace]:="http://uploadservice.fatturapa.arubapec.it/", ConfigurationName:="FattPaWS.UploadService")>
     Public Interface UploadService
 
-        <OperationContract(Action:="", ReplyAction:="*")>
+        <OperationContract(Action:="", ReplyAction:="*"), XmlSerializerFormat()>
         Function UploadFatturaPa(ByVal request As UploadFatturaPaRequest) As UploadFatturaPaResponse
 
-        <OperationContract(Action:="", ReplyAction:="*")>
+        <OperationContract(Action:="", ReplyAction:="*"), XmlSerializerFormat()>
         Function UploadFatturaPaSigned(ByVal request As UploadFatturaPaSignedRequest) As UploadFatturaPaSignedResponse
 
-        <OperationContract(Action:="", ReplyAction:="*")>
+        <OperationContract(Action:="", ReplyAction:="*"), XmlSerializerFormat()>
         Function ListFatturaPA(ByVal request As ListFatturaPARequest) As ListFatturaPAResponse
 
     End Interface
@@ -123,7 +123,7 @@ Namespace FattPaWS
         Public Sub New()
             MyBase.New()
             Dim doc As New XmlDocument()
-            doc.Load(GlobalFattPA.AppPath & "\FattPAlogic.config")
+            doc.Load(GlobalFattPA.AppPath.Substring(6) & "\FattPAlogic.config")
             Dim timeout As String = CType(doc.SelectSingleNode("configuration/applicationSettings/FattPA.Logic.My.MySettings/setting"), XmlElement).GetAttribute("timeoutSend")
             If timeout <> "" Then Me.Endpoint.Binding.SendTimeout = TimeSpan.Parse(timeout)
         End Sub

@@ -182,7 +182,7 @@ Public Class FattPaLogic
                 End If
 
                 If line.Contains("Nome file fattureonline:") Then
-                    uploadFilename = line.Substring(16).Trim()
+                    uploadFilename = line.Substring(25).Trim()
                 End If
 
             End While
@@ -256,7 +256,7 @@ Public Class FattPaLogic
                 End If
 
                 If line.Contains("Nome file fattureonline:") Then
-                    uploadFilename = line.Substring(16).Trim()
+                    uploadFilename = line.Substring(25).Trim()
                 End If
 
             End While
@@ -355,7 +355,7 @@ Public Class FattPaLogic
 
         Dim retPath As String = GlobalFattPA.IniPath
 
-        Dim pathFatture As String = GlobalFattPA.IniFile.PathFatture
+        Dim pathFatture As String = Nothing
 
 
         ' Arguments are consumed as key/value pairs, and the caller's list is emptied. An odd
@@ -401,14 +401,12 @@ Public Class FattPaLogic
 
         End While
 
-        ' Without a path argument, pathFatture still holds the folder read from the ini at
-        ' inipath. It replaces the folder in the chosen config file and is saved there.
         GlobalFattPA.IniPath = retPath
 
 
         'Forza il percorso fatture se specificato nei parametri
         GlobalFattPA.IniFile = LoadIni(GlobalFattPA.IniPath)
-        GlobalFattPA.IniFile.PathFatture = pathFatture
+        If pathFatture IsNot Nothing Then GlobalFattPA.IniFile.PathFatture = pathFatture
         SaveIni(GlobalFattPA.IniFile)
 
         Return retPath
@@ -456,7 +454,7 @@ Public Class FattPaLogic
     End Sub
 
     Public Function GetSendTimeoutConfig() As Integer
-        Dim configFileName As String = AppPath & "\FattPAlogic.config"
+        Dim configFileName As String = AppPath.Substring(6) & "\FattPAlogic.config"
 
         Dim doc As New XmlDocument()
         doc.Load(configFileName)
@@ -500,14 +498,10 @@ Public Class FattPaLogic
     Public Function GetListOfFolders(ByVal path As String) As List(Of FolderWrapper)
         Dim ret As New List(Of FolderWrapper)
 
-        ' A trailing backslash makes Replace strip the base path and the separator. For example,
-        ' "C:\Fatture" with subfolder "C:\Fatture\Mario" gives "Mario". An empty path throws at
-        ' Substring.
-        Dim slashPath As String = If(path.Substring(path.Length - 1) = "\", path, path & "\")
-
-
+        ' Each subfolder is named by its last part. For example, "C:\Fatture" with subfolder
+        ' "C:\Fatture\Mario" gives "Mario".
         For Each folder In IO.Directory.GetDirectories(path)
-            ret.Add(New FolderWrapper(folder.Replace(slashPath, "")))
+            ret.Add(New FolderWrapper(IO.Path.GetFileName(folder)))
         Next
 
         Return ret
@@ -527,7 +521,7 @@ Public Class FattPaLogic
             Dim formattedDate = String.Format("{0:dd_MM_yyyy}", DateTime.Now)
 
             Dim newPath As String = newUserPath & "\" & formattedDate
-            Dim newInipath As String = newUserPath & "\FattPAlogic.ini"
+            Dim newInipath As String = newUserPath & "\Settings.INI"
             Dim di2 As IO.DirectoryInfo = IO.Directory.CreateDirectory(newPath)
 
             ' The template ini is resolved against the current working directory. An existing copy
