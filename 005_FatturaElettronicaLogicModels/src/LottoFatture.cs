@@ -56,9 +56,7 @@ namespace FatturaElettronicaLogic.Models
             set
             {
                 SetValue(() => Lotto, value);
-                // The setter notifies Anno rather than Lotto, so bindings on Lotto do not refresh
-                // when it is assigned.
-                RaisePropertyChanged(() => Anno);
+                RaisePropertyChanged(() => Lotto);
             }
         }
 

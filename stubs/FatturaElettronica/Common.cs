@@ -137,7 +137,7 @@ namespace FatturaElettronica.Common
     }
 
     /// <summary>The document element of an invoice: read, write and the list of bodies.</summary>
-    public abstract class DocumentoXml<TBody> : NodoXml where TBody : NodoXml, new()
+    public abstract class DocumentoXml<THeader, TBody> : NodoXml where THeader : NodoXml, new() where TBody : NodoXml, new()
     {
         readonly XNamespace _ns;
         List<TBody> _body = new List<TBody>();
@@ -150,10 +150,11 @@ namespace FatturaElettronica.Common
                 new XAttribute(XNamespace.Xmlns + "ds", "http://www.w3.org/2000/09/xmldsig#"),
                 new XAttribute(XNamespace.Xmlns + "p", ns),
                 new XAttribute(XNamespace.Xmlns + "xsi", "http://www.w3.org/2001/XMLSchema-instance"),
-                new XAttribute("versione", formato));
+                new XAttribute("versione", formato),
+                new XElement("FatturaElettronicaHeader", new XElement("DatiTrasmissione", new XElement("FormatoTrasmissione", formato))));
         }
 
-        protected abstract string Formato { get; set; }
+        public THeader FatturaElettronicaHeader { get { return Nodo<THeader>("FatturaElettronicaHeader"); } }
 
         public List<TBody> FatturaElettronicaBody { get { return _body; } set { _body = value ?? new List<TBody>(); } }
 
@@ -173,7 +174,8 @@ namespace FatturaElettronica.Common
             var copia = new XElement(Elemento);
             foreach (var e in copia.Descendants().Reverse().ToList())
                 if (!e.HasElements && !e.HasAttributes && e.Value.Length == 0) e.Remove();
-            if (Formato != null) copia.SetAttributeValue("versione", Formato);
+            var formato = Elemento.Element("FatturaElettronicaHeader")?.Element("DatiTrasmissione")?.Element("FormatoTrasmissione");
+            if (formato != null) copia.SetAttributeValue("versione", formato.Value);
             copia.WriteTo(w);
         }
 
@@ -181,6 +183,16 @@ namespace FatturaElettronica.Common
         {
             Sincronizza(Elemento, "FatturaElettronicaBody", _body, Elemento.Element("FatturaElettronicaHeader"));
         }
+    }
+
+    /// <summary>The header: transmission data, seller and buyer.</summary>
+    public abstract class HeaderBase<TDatiTrasmissione, TCedente, TCessionario> : NodoXml
+        where TDatiTrasmissione : NodoXml, new() where TCedente : NodoXml, new() where TCessionario : NodoXml, new()
+    {
+        protected HeaderBase(params string[] ordine) : base("FatturaElettronicaHeader", ordine) { }
+        public TDatiTrasmissione DatiTrasmissione { get { return Nodo<TDatiTrasmissione>("DatiTrasmissione"); } }
+        public TCedente CedentePrestatore { get { return Nodo<TCedente>("CedentePrestatore"); } }
+        public TCessionario CessionarioCommittente { get { return Nodo<TCessionario>("CessionarioCommittente"); } }
     }
 
     public class IdFiscaleIVA : NodoXml

@@ -7,43 +7,24 @@ using Header = FatturaElettronica.Ordinaria.FatturaElettronicaHeader;
 
 namespace FatturaElettronica.Ordinaria
 {
-    public class FatturaOrdinaria : DocumentoXml<Body.FatturaElettronicaBody>
+    public class FatturaOrdinaria : DocumentoXml<Header.FatturaElettronicaHeader, Body.FatturaElettronicaBody>
     {
         FatturaOrdinaria(string formato)
-            : base("FatturaElettronica", "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2", formato)
-        {
-            Formato = formato;
-        }
+            : base("FatturaElettronica", "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2", formato) { }
 
         public static FatturaOrdinaria CreateInstance(Instance instance)
         {
             return new FatturaOrdinaria(instance == Instance.PubblicaAmministrazione
                 ? Defaults.FormatoTrasmissione.PubblicaAmministrazione : Defaults.FormatoTrasmissione.Privati);
         }
-
-        public Header.FatturaElettronicaHeader FatturaElettronicaHeader
-        {
-            get { return Nodo<Header.FatturaElettronicaHeader>("FatturaElettronicaHeader"); }
-        }
-
-        protected override string Formato
-        {
-            get { return FatturaElettronicaHeader.DatiTrasmissione.FormatoTrasmissione; }
-            set { FatturaElettronicaHeader.DatiTrasmissione.FormatoTrasmissione = value; }
-        }
     }
 }
 
 namespace FatturaElettronica.Ordinaria.FatturaElettronicaHeader
 {
-    public class FatturaElettronicaHeader : NodoXml
+    public class FatturaElettronicaHeader : HeaderBase<DatiTrasmissione.DatiTrasmissione, CedentePrestatore.CedentePrestatore, CessionarioCommittente.CessionarioCommittente>
     {
-        public FatturaElettronicaHeader()
-            : base("FatturaElettronicaHeader", "DatiTrasmissione", "CedentePrestatore", "RappresentanteFiscale", "CessionarioCommittente", "TerzoIntermediarioOSoggettoEmittente", "SoggettoEmittente") { }
-
-        public DatiTrasmissione.DatiTrasmissione DatiTrasmissione { get { return Nodo<DatiTrasmissione.DatiTrasmissione>("DatiTrasmissione"); } }
-        public CedentePrestatore.CedentePrestatore CedentePrestatore { get { return Nodo<CedentePrestatore.CedentePrestatore>("CedentePrestatore"); } }
-        public CessionarioCommittente.CessionarioCommittente CessionarioCommittente { get { return Nodo<CessionarioCommittente.CessionarioCommittente>("CessionarioCommittente"); } }
+        public FatturaElettronicaHeader() : base("DatiTrasmissione", "CedentePrestatore", "RappresentanteFiscale", "CessionarioCommittente", "TerzoIntermediarioOSoggettoEmittente", "SoggettoEmittente") { }
     }
 }
 

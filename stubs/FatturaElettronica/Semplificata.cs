@@ -7,42 +7,23 @@ using Header = FatturaElettronica.Semplificata.FatturaElettronicaHeader;
 
 namespace FatturaElettronica.Semplificata
 {
-    public class FatturaSemplificata : DocumentoXml<Body.FatturaElettronicaBody>
+    public class FatturaSemplificata : DocumentoXml<Header.FatturaElettronicaHeader, Body.FatturaElettronicaBody>
     {
         FatturaSemplificata()
-            : base("FatturaElettronicaSemplificata", "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.0", Defaults.FormatoTrasmissione.Semplificata)
-        {
-            Formato = Defaults.FormatoTrasmissione.Semplificata;
-        }
+            : base("FatturaElettronicaSemplificata", "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.0", Defaults.FormatoTrasmissione.Semplificata) { }
 
         public static FatturaSemplificata CreateInstance(Instance instance)
         {
             return new FatturaSemplificata();
-        }
-
-        public Header.FatturaElettronicaHeader FatturaElettronicaHeader
-        {
-            get { return Nodo<Header.FatturaElettronicaHeader>("FatturaElettronicaHeader"); }
-        }
-
-        protected override string Formato
-        {
-            get { return FatturaElettronicaHeader.DatiTrasmissione.FormatoTrasmissione; }
-            set { FatturaElettronicaHeader.DatiTrasmissione.FormatoTrasmissione = value; }
         }
     }
 }
 
 namespace FatturaElettronica.Semplificata.FatturaElettronicaHeader
 {
-    public class FatturaElettronicaHeader : NodoXml
+    public class FatturaElettronicaHeader : HeaderBase<DatiTrasmissione.DatiTrasmissione, CedentePrestatore.CedentePrestatore, CessionarioCommittente.CessionarioCommittente>
     {
-        public FatturaElettronicaHeader()
-            : base("FatturaElettronicaHeader", "DatiTrasmissione", "CedentePrestatore", "CessionarioCommittente", "SoggettoEmittente") { }
-
-        public DatiTrasmissione.DatiTrasmissione DatiTrasmissione { get { return Nodo<DatiTrasmissione.DatiTrasmissione>("DatiTrasmissione"); } }
-        public CedentePrestatore.CedentePrestatore CedentePrestatore { get { return Nodo<CedentePrestatore.CedentePrestatore>("CedentePrestatore"); } }
-        public CessionarioCommittente.CessionarioCommittente CessionarioCommittente { get { return Nodo<CessionarioCommittente.CessionarioCommittente>("CessionarioCommittente"); } }
+        public FatturaElettronicaHeader() : base("DatiTrasmissione", "CedentePrestatore", "CessionarioCommittente", "SoggettoEmittente") { }
     }
 }
 

@@ -667,9 +667,11 @@ namespace FatturaElettronicaCommon
                 XmlDocument doc = new XmlDocument();
                 doc.Load(pathFileFattura);
 
-                // Only the standard root element is tried here, so a simplified invoice always
-                // ends in the "tag not found" exception.
+                // The simplified invoice has its own root and no DatiAnagrafici level, so it is
+                // tried when the standard path gives no match.
                 var tagPIva = doc.XPath2SelectSingleNode("/*:FatturaElettronica/FatturaElettronicaHeader/CedentePrestatore/DatiAnagrafici/IdFiscaleIVA/IdCodice");
+                if (tagPIva == null)
+                    tagPIva = doc.XPath2SelectSingleNode("/*:FatturaElettronicaSemplificata/FatturaElettronicaHeader/CedentePrestatore/IdFiscaleIVA/IdCodice");
 
                 if (tagPIva != null && tagPIva.FirstChild != null)
                 {
@@ -680,11 +682,11 @@ namespace FatturaElettronicaCommon
                         return value;
                     }
                     else
-                        throw new Exception("Errore durante la lettura della partita iva del cedente prestatore. Formato data errato per il file " + pathFileFattura);
+                        throw new Exception("Errore durante la lettura della partita iva del cedente prestatore. Partita iva vuota per il file " + pathFileFattura);
 
                 }
 
-                throw new Exception("Errore durante la lettura della partita iva del cedente prestatore. Impossibile trovare il tag Data per il file " + pathFileFattura);
+                throw new Exception("Errore durante la lettura della partita iva del cedente prestatore. Impossibile trovare il tag IdCodice per il file " + pathFileFattura);
             }
             catch (Exception ex)
             {
