@@ -89,15 +89,15 @@ namespace FatturaElettronicaDB.Model
 
         public static InvoiceStatusDescription NonConsegnata { get { return new InvoiceStatusDescription(InvoiceStatus.NonConsegnata, "Non Consegnata", "La consegna della fattura da parte del Sistema di Interscambio (SDI) è fallita. Solo per le PA, verranno fatti ulteriori tentativi di consegna nei 10 giorni seguenti.", 8); } }
 
-        public static InvoiceStatusDescription RecapitoImpossibile { get { return new InvoiceStatusDescription(InvoiceStatus.RecapitoImpossibile, "Recapito Impossibile", "La consegna della fattura da parte del Sistema di Intercambio (SDI) non è andata a buon fine. Non verranno effettuati ulteriori tentativi di consegna.", 9); } }
+        public static InvoiceStatusDescription RecapitoImpossibile { get { return new InvoiceStatusDescription(InvoiceStatus.RecapitoImpossibile, "Recapito Impossibile", "La consegna della fattura da parte del Sistema di Interscambio (SDI) non è andata a buon fine. Non verranno effettuati ulteriori tentativi di consegna.", 9); } }
 
         public static InvoiceStatusDescription Consegnata { get { return new InvoiceStatusDescription(InvoiceStatus.Consegnata, "Consegnata", "La fattura è stata consegnata da parte del Sistema di Interscambio (SDI).", 10); } }
 
         public static InvoiceStatusDescription Accettata { get { return new InvoiceStatusDescription(InvoiceStatus.Accettata, "Accettata", "Il cliente ha accettato la fattura consegnata dal Sistema di Interscambio (SDI).", 7); } }
 
-        public static InvoiceStatusDescription Rifiutata { get { return new InvoiceStatusDescription(InvoiceStatus.Rifiutata, "Rifiutata", "Il cliente ha rifiutato fa fattura consegnata dal Sistema di Interscambio (SDI).", 6); } }
+        public static InvoiceStatusDescription Rifiutata { get { return new InvoiceStatusDescription(InvoiceStatus.Rifiutata, "Rifiutata", "Il cliente ha rifiutato la fattura consegnata dal Sistema di Interscambio (SDI).", 6); } }
 
-        public static InvoiceStatusDescription DecorrenzaTermini { get { return new InvoiceStatusDescription(InvoiceStatus.DecorrenzaTermini, "Decorrenza Termini", "La fattura è stata consegnata da parte del sistema di Interscambio (SDI) ma il cliente non ha inoltrato alcuna risposta nei 15 successivi alla consegna.", 11); } }
+        public static InvoiceStatusDescription DecorrenzaTermini { get { return new InvoiceStatusDescription(InvoiceStatus.DecorrenzaTermini, "Decorrenza Termini", "La fattura è stata consegnata da parte del sistema di Interscambio (SDI) ma il cliente non ha inoltrato alcuna risposta nei 15 giorni successivi alla consegna.", 11); } }
 
         public static InvoiceStatusDescription Ricevuta { get { return new InvoiceStatusDescription(InvoiceStatus.Ricevuta, "Ricevuta", "Fattura ricevuta da un fornitore", 12); } }
 
