@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.ComponentModel.DataAnnotations.Schema;
 using System.Linq.Expressions;
 
 namespace FatturaElettronicaCommon
@@ -20,6 +21,19 @@ namespace FatturaElettronicaCommon
         /// not map it.
         /// </summary>
         protected bool Saved { get; set; }
+
+        string _progressInfo;
+
+        /// <summary>
+        /// Progress text that the logic gives its owner; a plain field, so it neither marks an
+        /// edit nor becomes an EF column.
+        /// </summary>
+        [NotMapped]
+        public string ProgressInfo
+        {
+            get { return _progressInfo; }
+            set { _progressInfo = value; RaisePropertyChanged("ProgressInfo"); }
+        }
 
         /// <summary>The expression only names the property: it is not evaluated.</summary>
         protected T GetValue<T>(Expression<Func<T>> property)
