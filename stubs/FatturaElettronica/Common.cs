@@ -139,14 +139,12 @@ namespace FatturaElettronica.Common
     /// <summary>The document element of an invoice: read, write and the list of bodies.</summary>
     public abstract class DocumentoXml<THeader, TBody> : NodoXml where THeader : NodoXml, new() where TBody : NodoXml, new()
     {
-        readonly XNamespace _ns;
         List<TBody> _body = new List<TBody>();
 
         protected DocumentoXml(string radice, string ns, string formato)
             : base(radice, "FatturaElettronicaHeader", "FatturaElettronicaBody")
         {
-            _ns = ns;
-            Elemento = new XElement(_ns + radice,
+            Elemento = new XElement(XNamespace.Get(ns) + radice,
                 new XAttribute(XNamespace.Xmlns + "ds", "http://www.w3.org/2000/09/xmldsig#"),
                 new XAttribute(XNamespace.Xmlns + "p", ns),
                 new XAttribute(XNamespace.Xmlns + "xsi", "http://www.w3.org/2001/XMLSchema-instance"),
