@@ -173,7 +173,7 @@ Module SendMail
                     messaggio.Subject = DatiMessaggio.Oggetto
                     messaggio.Body = DatiMessaggio.Testo
                     If DatiMessaggio.Ricevuta Then
-                        messaggio.Headers.Add("Delivery-Notification-To", DatiMessaggio.IndirizzoRicevuta)
+                        messaggio.Headers.Add("Disposition-Notification-To", DatiMessaggio.IndirizzoRicevuta)
                         messaggio.Headers.Add("Return-Receipt-To", DatiMessaggio.IndirizzoRicevuta)
                     End If
 
