@@ -316,9 +316,9 @@ Module SendMail
                         Select Case tipo
                             Case "Mittente"
                                 DatiMessaggio.Mittente = parametro
-                                ' When "<" is the first character there is no display name, so
-                                ' IndMittente and DisMittente stay empty.
-                                If Not parametro.IndexOf("<") = 0 Then
+                                ' Without "<" there is no address part to take, so IndMittente
+                                ' and DisMittente stay empty.
+                                If Not parametro.IndexOf("<") = -1 Then
                                     If Not parametro.IndexOf("@", parametro.IndexOf("<")) = 0 Then
                                         ' For "AB <c@d>", IndexOf("<") is 3 and LastIndexOf(">")
                                         ' is 7, so this takes Substring(4, 3) = "c@d" and the

@@ -93,7 +93,7 @@ Public Class SendMailTests
     Public Sub PlainSendReachesTwoRecipientsWithAttachment()
         Dim attachment = TempFile("fattura.xml", "<Fattura>123</Fattura>")
         Using server As New SmtpTestServer(18025)
-            Run({"-f", sender, "-t", "uno@example.it;due@example.it", "-s", "localhost:18025", "-u", "Oggetto semplice", "-m", "Testo del messaggio", "-a", attachment})
+            Run({"-f", "mittente@example.it", "-t", "uno@example.it;due@example.it", "-s", "localhost:18025", "-u", "Oggetto semplice", "-m", "Testo del messaggio", "-a", attachment})
             Dim mail = Assert.Single(server.Messages)
             Assert.Equal("<mittente@example.it>", mail.From)
             Assert.Equal({"<uno@example.it>", "<due@example.it>"}, mail.Recipients)
