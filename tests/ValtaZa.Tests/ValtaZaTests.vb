@@ -2,23 +2,33 @@ Imports System.IO
 Imports ShopRestApi
 Imports Xunit
 
-' Runs ValtaZa.exe under Mono as a process against the shop stand-in, started in-process on a
-' fresh copy of its data folder for each test.
-Public Class ValtaZaTests
+' The shop stand-in, started in-process once for the tests on a data folder that each test refills.
+Public Class ShopFixture
     Implements IDisposable
 
-    Private ReadOnly _data As String = Path.Combine(Path.GetTempPath(), "valtaza-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _server As ShopServer
+    Public ReadOnly Data As String = Path.Combine(Path.GetTempPath(), "valtaza-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _server As New ShopServer(Data)
 
     Public Sub New()
-        FileIO.FileSystem.CopyDirectory(Path.Combine(AppContext.BaseDirectory, "data"), _data)
-        _server = New ShopServer(_data)
         _server.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _server.Dispose()
-        Directory.Delete(_data, True)
+        Directory.Delete(Data, True)
+    End Sub
+End Class
+
+' Runs ValtaZa.exe under Mono as a process against the shop stand-in, on a fresh copy of its data.
+Public Class ValtaZaTests
+    Implements IClassFixture(Of ShopFixture)
+
+    Private ReadOnly _data As String
+
+    Public Sub New(shop As ShopFixture)
+        _data = shop.Data
+        If Directory.Exists(_data) Then Directory.Delete(_data, True)
+        FileIO.FileSystem.CopyDirectory(Path.Combine(AppContext.BaseDirectory, "data"), _data)
     End Sub
 
     Private Function Run(job As String) As String

@@ -16,7 +16,7 @@ Public Class DesktopFixture
         Dim opener = Path.Combine(Folder, "xdg-open")
         File.WriteAllText(opener, "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Folder & "/opened.txt""" & vbLf)
         Process.Start(New ProcessStartInfo("chmod", "+x " & opener) With {.UseShellExecute = False}).WaitForExit()
-        _xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        _xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -nolisten tcp -noreset") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Display = ":" & _xvfb.StandardOutput.ReadLine()
     End Sub
 
@@ -40,7 +40,7 @@ Public Class CheckDatiFattureTests
     End Sub
 
     Private Function Start(file As String, arguments As String) As Process
-        Dim info As New ProcessStartInfo(file, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim info As New ProcessStartInfo(file, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("DISPLAY") = _desktop.Display
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("PATH") = _desktop.Folder & ":" & Environment.GetEnvironmentVariable("PATH")
@@ -59,8 +59,9 @@ Public Class CheckDatiFattureTests
                 End Using
             End While
             Assert.True(p.WaitForExit(30000))
-            Assert.Equal(boxTitle IsNot Nothing, pressed)
-            Return p.StandardOutput.ReadToEnd()
+            Dim output = p.StandardOutput.ReadToEnd()
+            Assert.True(pressed = (boxTitle IsNot Nothing), "box " & boxTitle & " pressed: " & pressed & " - " & output & p.ExitCode & p.StandardError.ReadToEnd())
+            Return output
         End Using
     End Function
 
@@ -68,9 +69,18 @@ Public Class CheckDatiFattureTests
         Return File.ReadAllLines(Reports & name)(0)
     End Function
 
-    Private Function Opened() As String()
+    ' The reports that were handed to xdg-open, once the given number of them has arrived (the
+    ' opener runs apart from the program).
+    Private Function Opened(count As Integer) As String()
         Dim file = Path.Combine(_desktop.Folder, "opened.txt")
-        Return If(IO.File.Exists(file), IO.File.ReadAllLines(file), New String() {})
+        Dim lines = New String() {}
+        For i = 1 To 50
+            If IO.File.Exists(file) Then lines = IO.File.ReadAllLines(file)
+            If lines.Length >= count Then Exit For
+            Thread.Sleep(100)
+        Next
+        Array.Sort(lines)
+        Return lines
     End Function
 
     <Fact>
@@ -79,7 +89,7 @@ Public Class CheckDatiFattureTests
 
         Assert.EndsWith("fornitura-ok.xml|0|0", DiagLine("diag.log"))
         Assert.Contains("La fornitura può essere trasmessa", File.ReadAllText(Reports & "report.log"))
-        Assert.Equal({Reports & "report.log"}, Opened())
+        Assert.Equal({Reports & "report.log"}, Opened(1))
     End Sub
 
     <Fact>
@@ -98,7 +108,7 @@ Public Class CheckDatiFattureTests
 
         Assert.EndsWith("fornitura-ok.xml|0|0", DiagLine("diag.log"))
         Assert.EndsWith("fornitura-errata.xml|2|1", DiagLine("diag2.log"))
-        Assert.Equal({Reports & "report.log", Reports & "report2.log"}, Opened())
+        Assert.Equal({Reports & "report.log", Reports & "report2.log"}, Opened(2))
     End Sub
 
     <Fact>
@@ -120,7 +130,7 @@ Public Class CheckDatiFattureTests
         Run("Errore", broken)
 
         Assert.False(File.Exists(Reports & "diag.log"))
-        Assert.Empty(Opened())
+        Assert.Empty(Opened(0))
     End Sub
 
 End Class
