@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using Xunit;
@@ -177,29 +178,43 @@ namespace FatturaElettronicaLogic.Tests
             Assert.Equal("R1", Logic.CaricaMetadataFattureRicevute(Profilo, AnnoCorrente, 0, false).Single().NumeroDocumento);
         }
 
+        async Task<FatturaMetadata> Scaricata(string nome, byte[] contenuto, int mese)
+        {
+            File.WriteAllBytes(Remota("ricevute", nome), contenuto);
+            await Logic.DownloadFattureRicevute(Profilo, Anno, DateTime.MinValue, true);
+            var f = Logic.CaricaMetadataFattureRicevute(Profilo, Anno, mese, false).Single();
+            File.Delete(Path.Combine(FatturaGlobal.FattureRicevutePath(Piva, Anno), f.NomeFileLocale));
+            return f;
+        }
+
         [Fact]
         public async Task CaricaFatturaRemoto_ScaricaEMemorizzaIlFile()
         {
-            File.WriteAllText(Remota("ricevute", "IT01234567890_00003.xml"), Fattura("01234567890", "B7", new DateTime(Anno, 4, 4)));
-            await Logic.DownloadFattureRicevute(Profilo, Anno, DateTime.MinValue, true);
-            var f = Logic.CaricaMetadataFattureRicevute(Profilo, Anno, 4, false).Single();
-            var locale = Path.Combine(FatturaGlobal.FattureRicevutePath(Piva, Anno), f.NomeFileLocale);
-            File.Delete(locale);
+            var f = await Scaricata("IT01234567890_00003.xml", Encoding.UTF8.GetBytes(Fattura("01234567890", "B7", new DateTime(Anno, 4, 4))), 4);
 
             var fattura = await Logic.CaricaFatturaRemoto(Profilo, f);
 
             Assert.Equal("B7", fattura.Body[0].DatiGeneraliDocumento.Numero);
-            Assert.True(File.Exists(locale));
+            Assert.True(File.Exists(Path.Combine(FatturaGlobal.FattureRicevutePath(Piva, Anno), f.NomeFileLocale)));
             f.ArubaId = "sconosciuta";
             Assert.Contains("non trovata", (await Assert.ThrowsAnyAsync<Exception>(() => Logic.CaricaFatturaRemoto(Profilo, f))).Message);
         }
 
         [Fact]
+        public async Task EsportaFatturaXml_FatturaFirmataNonLocaleScaricataEdEstratta()
+        {
+            var f = await Scaricata("IT01234567890_00005.xml.p7m", P7m(Fattura("01234567890", "D1", new DateTime(Anno, 8, 8))), 8);
+
+            var xml = await Logic.EsportaFatturaXml(Profilo, f);
+
+            Assert.Equal(".xml", Path.GetExtension(xml));
+            Assert.Contains("<Numero>D1</Numero>", File.ReadAllText(xml));
+        }
+
+        [Fact]
         public async Task InviaNotificaAccettazione_EsitoEC01TraLeNotifiche()
         {
-            File.WriteAllText(Remota("ricevute", "IT01234567890_00004.xml"), Fattura("01234567890", "C3", new DateTime(Anno, 5, 5)));
-            await Logic.DownloadFattureRicevute(Profilo, Anno, DateTime.MinValue, true);
-            var f = Logic.CaricaMetadataFattureRicevute(Profilo, Anno, 5, false).Single();
+            var f = await Scaricata("IT01234567890_00004.xml", Encoding.UTF8.GetBytes(Fattura("01234567890", "C3", new DateTime(Anno, 5, 5))), 5);
 
             await Logic.InviaNotificaAccettazione(Profilo, f);
 
