@@ -29,14 +29,15 @@ namespace FatturaElettronicaViewer
             }
             catch (Exception exc)
             {
-                // Only the innermost exception's message is shown to the user; the whole chain is
-                // still written to the log below.
-                while (exc.InnerException != null)
+                // Only the innermost exception's message is shown to the user; the whole chain,
+                // from the outer exception, is written to the log below.
+                Exception interna = exc;
+                while (interna.InnerException != null)
                 {
-                    exc = exc.InnerException;
+                    interna = interna.InnerException;
                 }
 
-                MessageBox.Show(exc.Message, "Errore generico", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK, MessageBoxOptions.DefaultDesktopOnly);
+                MessageBox.Show(interna.Message, "Errore generico", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK, MessageBoxOptions.DefaultDesktopOnly);
                 // The dialog is shown before logging, so the user still sees the message if
                 // writing the log file throws.
                 scriviErrore(exc);

@@ -1,6 +1,5 @@
 using FatturaElettronica;
 using FatturaElettronicaCommon;
-using FatturaElettronicaCommon.Logger;
 using FatturaElettronicaDB.Model;
 using FatturaElettronicaLogic;
 using FatturaElettronicaLogic.Models;
@@ -503,7 +502,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
         public void BtnInterrompi_Click(object sender, RoutedEventArgs e)
         {
-            _taskCancellation.Cancel();
+            _taskCancellation?.Cancel();
         }
 
         private void initCampiOrdinamento()
@@ -630,10 +629,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 NegativeButtonText = negativeButtonText
             };
 
-            // The method returns Canceled whatever the user clicks, so callers cannot tell which
-            // button was pressed.
-            MessageDialogResult result = MessageDialogResult.Canceled;
-            await _window.ShowMessageAsync(titolo, messaggio, dialogStyle, mySettings);
+            MessageDialogResult result = await _window.ShowMessageAsync(titolo, messaggio, dialogStyle, mySettings);
 
             return result;
         }

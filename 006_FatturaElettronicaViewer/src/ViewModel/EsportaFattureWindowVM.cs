@@ -16,10 +16,8 @@ using System.Windows.Data;
 using MahApps.Metro.Controls;
 using MahApps.Metro.Controls.Dialogs;
 
-using FatturaElettronica.Model;
 using FatturaElettronica;
 using FatturaElettronica.Ordinaria;
-using FatturaElettronica.PartiComuni;
 using FatturaElettronica.Semplificata;
 using Microsoft.Win32;
 using System.IO;
@@ -27,7 +25,6 @@ using System.Threading;
 using System.Net.NetworkInformation;
 using System.Xml.Xsl;
 
-using FatturaElettronicaDB.Logic;
 using FatturaElettronicaDB.Model;
 
 using FatturaElettronicaCommon;
@@ -486,12 +483,12 @@ namespace FatturaElettronicaViewer.ViewModel
                 // The profile path can be null; it is normalised before Trim is called.
                 pathCartella = (pathCartella == null ? string.Empty : pathCartella);
                 dlg.SelectedPath = ((string.IsNullOrEmpty(pathCartella.Trim()) ? Environment.GetFolderPath(Environment.SpecialFolder.Desktop) : pathCartella));
-                // If the dialog is cancelled, pathCartella keeps the configured profile path. An
-                // export then only runs when that path is non-empty.
-                if (dlg.ShowDialog() == System.Windows.Forms.DialogResult.OK)
+                // Cancelling the dialog cancels the export.
+                if (dlg.ShowDialog() != System.Windows.Forms.DialogResult.OK)
                 {
-                    pathCartella = dlg.SelectedPath;
+                    return;
                 }
+                pathCartella = dlg.SelectedPath;
             }
             else if (_profiloUtente.CreaSottocartella)
             {
@@ -614,8 +611,8 @@ namespace FatturaElettronicaViewer.ViewModel
         // # EVENTO LANCIATO DAL BOTTONE INTERROMPI ESPORTAZIONE
         public void BtnInterrompi_Click(object sender, RoutedEventArgs e)
         {
-            // This cancels the token of the most recent export started on this window.
-            _taskCancellation.Cancel();
+            // This cancels the token of the most recent export started on this window, if any.
+            _taskCancellation?.Cancel();
         }
 
         #endregion [ EVENTI LANCIATI DA XAML ]
@@ -722,6 +719,11 @@ namespace FatturaElettronicaViewer.ViewModel
                             // await brings execution back to the UI thread before the observable
                             // collection is touched.
                             _fattureDaInviare = await Task.Run(() => _logic.CaricaMetadataFattureDaInviare(_profiloUtente.PartitaIva, _anno, out errori));
+                            // Files that could not be read are reported, as in the main window.
+                            if (!string.IsNullOrEmpty(errori))
+                            {
+                                await showMessageAsync("Errore caricamento fatture", errori, MessageDialogStyle.Affirmative);
+                            }
                         }
                         catch(Exception ex)
                         {
@@ -874,8 +876,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 NegativeButtonText = negativeButtonText
             };
 
-            MessageDialogResult result = MessageDialogResult.Canceled;
-            await DialogManager.ShowMessageAsync(_window, titolo, messaggio, dialogStyle, mySettings);
+            MessageDialogResult result = await DialogManager.ShowMessageAsync(_window, titolo, messaggio, dialogStyle, mySettings);
 
             return result;
         }

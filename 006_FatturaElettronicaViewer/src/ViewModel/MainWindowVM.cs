@@ -335,7 +335,9 @@ namespace FatturaElettronicaViewer.ViewModel
                 case TipoMenuItem.Ricevute: sf = StatoFattura.Ricevuta; break;
             }
 
-            Window win = new EsportaFattureWindow(_profiloSlezionato.ProfiloUtente, AnnoSelezionato, MeseSelezionato, sf);
+            // The export window has one tab per month (1-12): "Tutti" (0) opens it on the current
+            // month.
+            Window win = new EsportaFattureWindow(_profiloSlezionato.ProfiloUtente, AnnoSelezionato, MeseSelezionato == 0 ? DateTime.Now.Month : MeseSelezionato, sf);
             win.Owner = _window;
             win.ShowDialog();
 
@@ -347,7 +349,7 @@ namespace FatturaElettronicaViewer.ViewModel
         {
             IsFinestraOffuscata = true;
 
-            Window win = new CreaReportWindow(_profiloSlezionato.ProfiloUtente, _annoSelezionato);
+            Window win = new CreaReportWindow(_profiloSlezionato.ProfiloUtente, AnnoSelezionato);
             win.Owner = _window;
             win.ShowDialog();
 
@@ -500,7 +502,7 @@ namespace FatturaElettronicaViewer.ViewModel
                         if (!_fatturaSelezionata.Stampata)
                         {
                             DateTime data = DateTime.Now;
-                            await _logic.FatturaSegnaStampata(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata, data, _annoSelezionato);
+                            await _logic.FatturaSegnaStampata(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata, data, AnnoSelezionato);
                             _fatturaSelezionata.DataStampa = data;
                             _fatturaSelezionata.Stampata = true;
                             RaisePropertyChanged(() => FatturaSelezionata);
@@ -517,7 +519,7 @@ namespace FatturaElettronicaViewer.ViewModel
                         if (!_fatturaSelezionata.Stampata)
                         {
                             DateTime data = DateTime.Now;
-                            await _logic.FatturaSegnaStampata(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata, data, _annoSelezionato);
+                            await _logic.FatturaSegnaStampata(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata, data, AnnoSelezionato);
                             _fatturaSelezionata.DataStampa = data;
                             _fatturaSelezionata.Stampata = true;
                             RaisePropertyChanged(() => FatturaSelezionata);
@@ -556,7 +558,7 @@ namespace FatturaElettronicaViewer.ViewModel
             string notificaHtml = string.Empty;
             if (n != null)
             {
-                string path = FatturaGlobal.FattureRicevutePath(_profiloSlezionato.ProfiloUtente.PartitaIva, _annoSelezionato);
+                string path = FatturaGlobal.FattureRicevutePath(_profiloSlezionato.ProfiloUtente.PartitaIva, AnnoSelezionato);
                 path = Path.Combine(path, n.LocalFilename);
                 string transformPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FoglioStileNotifica_MT.xsl");
                 string xmlCont = File.ReadAllText(path);
@@ -600,7 +602,7 @@ namespace FatturaElettronicaViewer.ViewModel
             string notificaHtml = string.Empty;
             if (n != null)
             {
-                string path = FatturaGlobal.FattureInviatePath(_profiloSlezionato.ProfiloUtente.PartitaIva, _annoSelezionato);
+                string path = FatturaGlobal.FattureInviatePath(_profiloSlezionato.ProfiloUtente.PartitaIva, AnnoSelezionato);
                 path = Path.Combine(path, n.LocalFilename);
                 string transformPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, string.Format("FoglioStileNotifica_{0}.xsl", n.DocType));
                 string xmlCont = File.ReadAllText(path);
@@ -657,6 +659,22 @@ namespace FatturaElettronicaViewer.ViewModel
         private async void btnInviaNotificaExecute(object parameter)
         {
             var res = await showMessageAsync("Notifica Accettazione", "Inviare la notifica di accettazione al Cedente/Prestatore per la fattura selezionata?", MessageDialogStyle.AffirmativeAndNegative, "Invia", "Annulla");
+            if (res != MessageDialogResult.Affirmative)
+            {
+                return;
+            }
+            inizioCaricamento();
+            try
+            {
+                await _logic.InviaNotificaAccettazione(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata);
+                fineCaricamento();
+                await showMessageAsync("Notifica Accettazione", "Notifica di accettazione inviata.");
+            }
+            catch (Exception ex)
+            {
+                fineCaricamento();
+                await showMessageAsync("Errore Notifica Accettazione", ex.Message);
+            }
         }
 
         public ICommand BtnEsportaXmlCommand { get; set; }
@@ -889,9 +907,6 @@ namespace FatturaElettronicaViewer.ViewModel
             set
             {
                 _attivazioneProfilo = value;
-                // Setting the activation starts a recount of remaining credits. That recount is
-                // async and is not awaited here.
-                aggiornaFattureRimanenti();
                 RaisePropertyChanged(() => AttivazioneProfilo);
                 RaisePropertyChanged(() => IsLicenziato);
             }
@@ -908,6 +923,7 @@ namespace FatturaElettronicaViewer.ViewModel
             {
                 _fattureRimanenti = value;
                 RaisePropertyChanged(() => FattureRimanenti);
+                RaisePropertyChanged(() => IsLicenziato);
             }
         }
 
@@ -981,9 +997,10 @@ namespace FatturaElettronicaViewer.ViewModel
                     return;
                 }
                 _fatturaSelezionata = value;
-                // Each new selection returns the preview to the association stylesheet. If the
-                // style changes, the TipoPreview setter loads the preview as well.
-                TipoPreview = TipoPreview.Default;
+                // Each new selection returns the preview to the association stylesheet. The field
+                // is set directly, so the preview is loaded once, below.
+                _tipoPreview = TipoPreview.Default;
+                RaisePropertyChanged(() => TipoPreview);
                 if (_fatturaSelezionata != null)
                 {
                     caricaPreviewFattura();
@@ -1263,8 +1280,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 // Choosing a year by tab index reloads the activation for that year and the
                 // invoice list. Setting AnnoSelezionato directly does neither.
                 AnnoSelezionato = _anniFiltro.ElementAt(value);
-                aggiornaAttivazioneProfilo(_profiloSlezionato);
-                caricaFatture();
+                cambiaAnno();
             }
         }
 
@@ -1576,7 +1592,7 @@ namespace FatturaElettronicaViewer.ViewModel
             }
         }
 
-        private async void aggiornaFiltroAnni(int? annoSelezionato = null)
+        private async Task aggiornaFiltroAnni(int? annoSelezionato = null)
         {
             var currYear = DateTime.Now.Year;
             List<LottoFatture> lotti = new List<LottoFatture>();
@@ -1636,15 +1652,15 @@ namespace FatturaElettronicaViewer.ViewModel
             }
         }
 
-        private void selectProfilo(MenuItem item, MenuItem subItem)
+        private async void selectProfilo(MenuItem item, MenuItem subItem)
         {
             // The field holds the submenu item (Da Inviare, Inviate, Ricevute), not the profile
             // node. The views are chosen by its TipoItem.
             _profiloSlezionato = subItem;
-            // This call is not awaited. The year list loads while selection and invoice loading
-            // continue below.
-            aggiornaFiltroAnni(_annoSelezionato);
-            aggiornaAttivazioneProfilo(item);
+            // The year list, then the activation and credits of the selected year, are loaded
+            // before the invoices, which need them.
+            await aggiornaFiltroAnni(_annoSelezionato);
+            await aggiornaAttivazioneProfilo(item);
             // Clears every expansion and selection first, so exactly one profile is expanded and
             // one submenu is selected.
             foreach (var mi in ListaProfili)
@@ -1680,19 +1696,27 @@ namespace FatturaElettronicaViewer.ViewModel
         }
 
         /// <summary>
-        /// Loads the activation for the selected year. Failures are only shown; the previous
-        /// activation is kept.
+        /// Loads the activation for the selected year, then its remaining credits. On a failure
+        /// the profile has no activation.
         /// </summary>
-        private async void aggiornaAttivazioneProfilo(MenuItem item)
+        private async Task aggiornaAttivazioneProfilo(MenuItem item)
         {
             try
             {
                 AttivazioneProfilo = await _logic.GetAttivazioneProfilo(item.ProfiloUtente, AnnoSelezionato);
+                await aggiornaFattureRimanenti();
             }
             catch (Exception ex)
             {
+                AttivazioneProfilo = null;
                 await showMessageAsync("Errore", ex.Message);
             }
+        }
+
+        private async void cambiaAnno()
+        {
+            await aggiornaAttivazioneProfilo(_profiloSlezionato);
+            caricaFatture();
         }
 
         /// <summary>
@@ -1830,7 +1854,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     // Within the 60-minute window, status is refreshed only when there are at most
                     // 75 suspended invoices and the last refresh is more than 10 minutes old.
                     // Above 75, no automatic refresh runs; the manual refresh button still works.
-                    if (_logic.NumeroFattureSospese(_profiloSlezionato.ProfiloUtente, _annoSelezionato) <= 75)
+                    if (_logic.NumeroFattureSospese(_profiloSlezionato.ProfiloUtente, AnnoSelezionato) <= 75)
                     {
                         if ((DateTime.Now - checkAggiornamento).TotalMinutes > 10)
                         {
@@ -1939,7 +1963,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 MetadataFatture.Add(i);
             }
             caricaFiltriClientiFornitori();
-            aggiornaFattureRimanenti();
+            await aggiornaFattureRimanenti();
             fineCaricamento();
             RaisePropertyChanged(() => NumeroFattureCaricate);
             if (!string.IsNullOrEmpty(erroriCopia))
@@ -1970,37 +1994,39 @@ namespace FatturaElettronicaViewer.ViewModel
         {
             // The invoice body is loaded lazily. A cached copy is used first, then the local file,
             // then the remote copy. The result is stored back on the metadata with SetFattura, so
-            // later previews skip loading.
-            FatturaOrdinaria fattOrd = _fatturaSelezionata.GetFatturaOrdinaria();
-            FatturaSemplificata fattSem = _fatturaSelezionata.GetFatturaSemplificata();
+            // later previews skip loading. The invoice is kept in a local, so a row selected
+            // during the download does not receive this body.
+            var fattura = _fatturaSelezionata;
+            FatturaOrdinaria fattOrd = fattura.GetFatturaOrdinaria();
+            FatturaSemplificata fattSem = fattura.GetFatturaSemplificata();
             if (fattOrd == null && fattSem == null)
             {
                 inizioCaricamento();
                 try
                 {
-                    JalnorixFattura ef = await _logic.CaricaFatturaLocale(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata);
+                    JalnorixFattura ef = await _logic.CaricaFatturaLocale(_profiloSlezionato.ProfiloUtente, fattura);
                     if (ef == null)
                     {
                         inizioCaricamento();
-                        ef = await _logic.CaricaFatturaRemoto(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata);
+                        ef = await _logic.CaricaFatturaRemoto(_profiloSlezionato.ProfiloUtente, fattura);
                         fineCaricamento();
                         // Exactly one of the two formats is expected. If the remote copy is
                         // ordinary, the simplified one is ignored.
                         fattOrd = ef.GetFatturaOrdinaria();
                         fattSem = ef.GetFatturaSemplificata();
                         if (fattOrd != null)
-                            _fatturaSelezionata.SetFattura(fattOrd);
+                            fattura.SetFattura(fattOrd);
                         else
-                            _fatturaSelezionata.SetFattura(fattSem);
+                            fattura.SetFattura(fattSem);
                     }
                     else
                     {
                         fattOrd = ef.GetFatturaOrdinaria();
                         fattSem = ef.GetFatturaSemplificata();
                         if (fattOrd != null)
-                            _fatturaSelezionata.SetFattura(fattOrd);
+                            fattura.SetFattura(fattOrd);
                         else
-                            _fatturaSelezionata.SetFattura(fattSem);
+                            fattura.SetFattura(fattSem);
                     }
                 }
                 catch (Exception ex)
@@ -2011,7 +2037,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 }
                 fineCaricamento();
             }
-            if (fattOrd == null && fattSem == null)
+            if (fattOrd == null && fattSem == null || fattura != _fatturaSelezionata)
             {
                 return;
             }
@@ -2020,8 +2046,8 @@ namespace FatturaElettronicaViewer.ViewModel
             // memory. This happens before the HTML is built.
             if (_profiloSlezionato.TipoItem == TipoMenuItem.Ricevute)
             {
-                await _logic.FatturaSegnaLetta(_profiloSlezionato.ProfiloUtente, _fatturaSelezionata, _annoSelezionato);
-                _fatturaSelezionata.Letta = true;
+                await _logic.FatturaSegnaLetta(_profiloSlezionato.ProfiloUtente, fattura, AnnoSelezionato);
+                fattura.Letta = true;
             }
 
             // The preview and printing both use the same temp file, TempPreview.xml. It is
@@ -2153,10 +2179,12 @@ namespace FatturaElettronicaViewer.ViewModel
             return denominazione.IndexOf(TxtCercaClienteFornitore, StringComparison.OrdinalIgnoreCase) != -1;
         }
 
-        private async void aggiornaFattureRimanenti()
+        private async Task aggiornaFattureRimanenti()
         {
+            // Without an activation there are no credits.
             if (AttivazioneProfilo == null)
             {
+                FattureRimanenti = 0;
                 return;
             }
 

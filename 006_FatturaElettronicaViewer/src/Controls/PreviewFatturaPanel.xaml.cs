@@ -1,0 +1,15 @@
+using System.Windows.Controls;
+
+namespace FatturaElettronicaViewer.Controls
+{
+    /// <summary>
+    /// Part of MainWindow; it binds the MainWindowVM it inherits as DataContext.
+    /// </summary>
+    public partial class PreviewFatturaPanel : UserControl
+    {
+        public PreviewFatturaPanel()
+        {
+            InitializeComponent();
+        }
+    }
+}
