@@ -271,6 +271,7 @@ namespace FatturaElettronicaLogic.Tests
             Assert.Equal("setup_1.2.0.exe", nome);
             Assert.Equal(Path.Combine(FatturaGlobal.AggiornamentiPath, nome), scaricato);
             Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(scaricato));
+            File.Delete(scaricato);
         }
     }
 }
