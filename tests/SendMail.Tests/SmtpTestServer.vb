@@ -8,7 +8,7 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>A small SMTP server on 127.0.0.1 for the tests: plain, STARTTLS or TLS from the first byte,
-''' AUTH PLAIN and LOGIN, and a mode that refuses every recipient. It keeps what it receives.</summary>
+''' AUTH LOGIN, and a mode that refuses every recipient. It keeps what it receives.</summary>
 Public Class SmtpTestServer
     Implements IDisposable
 
@@ -84,9 +84,7 @@ Public Class SmtpTestServer
             Select Case parts(0).ToUpperInvariant()
                 Case "EHLO"
                     If certificate IsNot Nothing AndAlso Not got.Tls Then reply("250-STARTTLS")
-                    reply("250-AUTH PLAIN LOGIN")
-                    reply("250 localhost")
-                Case "HELO"
+                    reply("250-AUTH LOGIN")
                     reply("250 localhost")
                 Case "STARTTLS"
                     reply("220 ready to start TLS")
@@ -94,14 +92,8 @@ Public Class SmtpTestServer
                     reader = New StreamReader(stream, Encoding.UTF8)
                     got.Tls = True
                 Case "AUTH"
-                    If parts(1).ToUpperInvariant() = "PLAIN" Then
-                        Dim plain = decode(If(parts.Length > 2, parts(2), ask("334 "))).Split(ChrW(0))
-                        got.User = plain(1)
-                        got.Password = plain(2)
-                    Else
-                        got.User = decode(If(parts.Length > 2, parts(2), ask("334 VXNlcm5hbWU6")))
-                        got.Password = decode(ask("334 UGFzc3dvcmQ6"))
-                    End If
+                    got.User = decode(If(parts.Length > 2, parts(2), ask("334 VXNlcm5hbWU6")))
+                    got.Password = decode(ask("334 UGFzc3dvcmQ6"))
                     reply("235 2.7.0 Authentication successful")
                 Case "MAIL"
                     got.From = line.Substring(line.IndexOf(":"c) + 1).Trim()
