@@ -201,15 +201,15 @@ Public Class AllegatoWindowVM
         Try
             'Leggi il file selezionato nella stringa allegato
             allegato = EncodeWithString(Me.FilePath)
+
+            'Inserisci gli attributi nell'oggetto fatturaXml
+            _selectedItem.NomeAllegato = Me.Nome
+            _selectedItem.Allegato = allegato
+            _selectedItem.DescrizioneAllegato = Me.Descrizione
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Error")
             Return False
         End Try
-
-        'Inserisci gli attributi nell'oggetto fatturaXml
-        _selectedItem.NomeAllegato = Me.Nome
-        _selectedItem.Allegato = allegato
-        _selectedItem.DescrizioneAllegato = Me.Descrizione
 
         Return True
     End Function

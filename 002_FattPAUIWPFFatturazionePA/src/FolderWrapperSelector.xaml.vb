@@ -32,10 +32,6 @@ Public Class FolderWrapperSelector
         ApriProfilo()
     End Sub
 
-    Private Sub LstProfili_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles LstProfili.MouseDoubleClick
-        ApriProfilo()
-    End Sub
-
     ''' <summary>
     ''' The picked profile is saved as SelectedUser, which the sending window loads. The sending
     ''' window is shown before this one closes, so the program does not end.

@@ -109,10 +109,10 @@ public sealed class UploadServiceStandIn : IDisposable
         c.Response.Close();
     }
 
-    // FattPaUploadService.exe <folder> <user> <password> [prefix, default http://127.0.0.1:18080/]
+    // FattPaUploadService.exe <folder> <user> <password>
     static void Main(string[] args)
     {
-        using (var s = new UploadServiceStandIn(args.Length > 3 ? args[3] : "http://127.0.0.1:18080/", args[0], args[1], args[2]))
+        using (var s = new UploadServiceStandIn("http://127.0.0.1:18080/", args[0], args[1], args[2]))
         {
             s.Start();
             Console.WriteLine("In ascolto; Invio per fermare.");
