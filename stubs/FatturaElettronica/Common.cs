@@ -70,7 +70,7 @@ namespace FatturaElettronica.Common
             _ordine = ordine;
         }
 
-        public XElement Elemento { get; internal set; }
+        internal XElement Elemento { get; set; }
 
         protected string Get(string nome)
         {
@@ -88,11 +88,6 @@ namespace FatturaElettronica.Common
         {
             DateTime.TryParseExact(Get(nome), "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime d);
             return d;
-        }
-
-        protected void SetData(string nome, DateTime valore)
-        {
-            Set(nome, valore.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
         }
 
         protected static string Unisci(string cognome, string nome)
@@ -154,7 +149,7 @@ namespace FatturaElettronica.Common
 
         public THeader FatturaElettronicaHeader { get { return Nodo<THeader>("FatturaElettronicaHeader"); } }
 
-        public List<TBody> FatturaElettronicaBody { get { return _body; } set { _body = value ?? new List<TBody>(); } }
+        public List<TBody> FatturaElettronicaBody { get { return _body; } }
 
         public void ReadXml(XmlReader r)
         {
@@ -196,16 +191,16 @@ namespace FatturaElettronica.Common
     public class IdFiscaleIVA : NodoXml
     {
         public IdFiscaleIVA() : base("IdFiscaleIVA", "IdPaese", "IdCodice") { }
-        public string IdPaese { get { return Get("IdPaese"); } set { Set("IdPaese", value); } }
-        public string IdCodice { get { return Get("IdCodice"); } set { Set("IdCodice", value); } }
+        public string IdPaese { get { return Get("IdPaese"); } }
+        public string IdCodice { get { return Get("IdCodice"); } }
     }
 
     public class Anagrafica : NodoXml
     {
         public Anagrafica() : base("Anagrafica", "Denominazione", "Nome", "Cognome", "Titolo", "CodEORI") { }
-        public string Denominazione { get { return Get("Denominazione"); } set { Set("Denominazione", value); } }
-        public string Nome { get { return Get("Nome"); } set { Set("Nome", value); } }
-        public string Cognome { get { return Get("Cognome"); } set { Set("Cognome", value); } }
+        public string Denominazione { get { return Get("Denominazione"); } }
+        public string Nome { get { return Get("Nome"); } }
+        public string Cognome { get { return Get("Cognome"); } }
         public string CognomeNome { get { return Unisci(Cognome, Nome); } }
     }
 
@@ -213,35 +208,35 @@ namespace FatturaElettronica.Common
     {
         public DatiAnagrafici() : base("DatiAnagrafici", "IdFiscaleIVA", "CodiceFiscale", "Anagrafica", "AlboProfessionale", "ProvinciaAlbo", "NumeroIscrizioneAlbo", "DataIscrizioneAlbo", "RegimeFiscale") { }
         public IdFiscaleIVA IdFiscaleIVA { get { return Nodo<IdFiscaleIVA>("IdFiscaleIVA"); } }
-        public string CodiceFiscale { get { return Get("CodiceFiscale"); } set { Set("CodiceFiscale", value); } }
+        public string CodiceFiscale { get { return Get("CodiceFiscale"); } }
         public Anagrafica Anagrafica { get { return Nodo<Anagrafica>("Anagrafica"); } }
-        public string RegimeFiscale { get { return Get("RegimeFiscale"); } set { Set("RegimeFiscale", value); } }
+        public string RegimeFiscale { get { return Get("RegimeFiscale"); } }
     }
 
     public abstract class DatiTrasmissioneBase : NodoXml
     {
         protected DatiTrasmissioneBase() : base("DatiTrasmissione", "IdTrasmittente", "ProgressivoInvio", "FormatoTrasmissione", "CodiceDestinatario", "ContattiTrasmittente", "PECDestinatario") { }
-        public string FormatoTrasmissione { get { return Get("FormatoTrasmissione"); } set { Set("FormatoTrasmissione", value); } }
-        public string CodiceDestinatario { get { return Get("CodiceDestinatario"); } set { Set("CodiceDestinatario", value); } }
-        public string PECDestinatario { get { return Get("PECDestinatario"); } set { Set("PECDestinatario", value); } }
+        public string FormatoTrasmissione { get { return Get("FormatoTrasmissione"); } }
+        public string CodiceDestinatario { get { return Get("CodiceDestinatario"); } }
+        public string PECDestinatario { get { return Get("PECDestinatario"); } }
     }
 
     public abstract class DatiGeneraliDocumentoBase : NodoXml
     {
         protected DatiGeneraliDocumentoBase(params string[] ordine) : base("DatiGeneraliDocumento", ordine) { }
-        public string TipoDocumento { get { return Get("TipoDocumento"); } set { Set("TipoDocumento", value); } }
-        public string Divisa { get { return Get("Divisa"); } set { Set("Divisa", value); } }
-        public DateTime Data { get { return GetData("Data"); } set { SetData("Data", value); } }
-        public string Numero { get { return Get("Numero"); } set { Set("Numero", value); } }
+        public string TipoDocumento { get { return Get("TipoDocumento"); } }
+        public string Divisa { get { return Get("Divisa"); } }
+        public DateTime Data { get { return GetData("Data"); } }
+        public string Numero { get { return Get("Numero"); } }
     }
 
     public abstract class AllegatiBase : NodoXml
     {
         protected AllegatiBase() : base("Allegati", "NomeAttachment", "AlgoritmoCompressione", "FormatoAttachment", "DescrizioneAttachment", "Attachment") { }
         public string NomeAttachment { get { return Get("NomeAttachment"); } set { Set("NomeAttachment", value); } }
-        public string AlgoritmoCompressione { get { return Get("AlgoritmoCompressione"); } set { Set("AlgoritmoCompressione", value); } }
+        public string AlgoritmoCompressione { get { return Get("AlgoritmoCompressione"); } }
         public string FormatoAttachment { get { return Get("FormatoAttachment"); } set { Set("FormatoAttachment", value); } }
-        public string DescrizioneAttachment { get { return Get("DescrizioneAttachment"); } set { Set("DescrizioneAttachment", value); } }
+        public string DescrizioneAttachment { get { return Get("DescrizioneAttachment"); } }
         public byte[] Attachment
         {
             get { var s = Get("Attachment"); return s == null ? null : Convert.FromBase64String(s); }
@@ -262,7 +257,6 @@ namespace FatturaElettronica.Common
         public List<TAllegati> Allegati
         {
             get { return _allegati ?? (_allegati = Lista<TAllegati>(Elemento, "Allegati")); }
-            set { _allegati = value ?? new List<TAllegati>(); }
         }
 
         internal override void Aggiorna()

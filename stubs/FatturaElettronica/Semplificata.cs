@@ -40,10 +40,10 @@ namespace FatturaElettronica.Semplificata.FatturaElettronicaHeader.CedentePresta
         public CedentePrestatore()
             : base("CedentePrestatore", "IdFiscaleIVA", "CodiceFiscale", "Denominazione", "Nome", "Cognome", "Sede", "StabileOrganizzazione", "RappresentanteFiscale", "IscrizioneREA", "RegimeFiscale") { }
         public IdFiscaleIVA IdFiscaleIVA { get { return Nodo<IdFiscaleIVA>("IdFiscaleIVA"); } }
-        public string CodiceFiscale { get { return Get("CodiceFiscale"); } set { Set("CodiceFiscale", value); } }
-        public string Denominazione { get { return Get("Denominazione"); } set { Set("Denominazione", value); } }
-        public string Nome { get { return Get("Nome"); } set { Set("Nome", value); } }
-        public string Cognome { get { return Get("Cognome"); } set { Set("Cognome", value); } }
+        public string CodiceFiscale { get { return Get("CodiceFiscale"); } }
+        public string Denominazione { get { return Get("Denominazione"); } }
+        public string Nome { get { return Get("Nome"); } }
+        public string Cognome { get { return Get("Cognome"); } }
         public string CognomeNome { get { return Unisci(Cognome, Nome); } }
     }
 }
@@ -61,15 +61,15 @@ namespace FatturaElettronica.Semplificata.FatturaElettronicaHeader.CessionarioCo
     {
         public IdentificativiFiscali() : base("IdentificativiFiscali", "IdFiscaleIVA", "CodiceFiscale") { }
         public IdFiscaleIVA IdFiscaleIVA { get { return Nodo<IdFiscaleIVA>("IdFiscaleIVA"); } }
-        public string CodiceFiscale { get { return Get("CodiceFiscale"); } set { Set("CodiceFiscale", value); } }
+        public string CodiceFiscale { get { return Get("CodiceFiscale"); } }
     }
 
     public class AltriDatiIdentificativi : NodoXml
     {
         public AltriDatiIdentificativi() : base("AltriDatiIdentificativi", "Denominazione", "Nome", "Cognome", "Sede", "StabileOrganizzazione", "RappresentanteFiscale") { }
-        public string Denominazione { get { return Get("Denominazione"); } set { Set("Denominazione", value); } }
-        public string Nome { get { return Get("Nome"); } set { Set("Nome", value); } }
-        public string Cognome { get { return Get("Cognome"); } set { Set("Cognome", value); } }
+        public string Denominazione { get { return Get("Denominazione"); } }
+        public string Nome { get { return Get("Nome"); } }
+        public string Cognome { get { return Get("Cognome"); } }
         public string CognomeNome { get { return Unisci(Cognome, Nome); } }
     }
 }

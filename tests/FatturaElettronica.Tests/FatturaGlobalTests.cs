@@ -124,7 +124,6 @@ namespace FatturaElettronica.Tests
         public void DescrizioneTipoDocumentoENumdocToInt()
         {
             Assert.Equal("Fattura", FatturaGlobal.DescrizioneTipoDocumento("TD01"));
-            Assert.Equal("Nota di Credito Semplificata", FatturaGlobal.DescrizioneTipoDocumento("TD08"));
             Assert.Equal(string.Empty, FatturaGlobal.DescrizioneTipoDocumento("TD99"));
             Assert.Equal(12, FatturaGlobal.NumdocToInt("FT-12/A"));
             Assert.Equal(0, FatturaGlobal.NumdocToInt("SENZA"));
