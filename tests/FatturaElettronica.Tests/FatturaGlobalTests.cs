@@ -117,6 +117,7 @@ namespace FatturaElettronica.Tests
             var riferimenti = doc.SelectNodes("//DatiDDT/RiferimentoNumeroLinea");
             Assert.Equal(1, riferimenti.Count);
             Assert.Equal("1", riferimenti[0].InnerText);
+            Assert.Equal("DDT 7 del 10/03/2024", doc.SelectSingleNode("//DettaglioLinee[NumeroLinea='1']/OpzPreLineaDatiDDT/textDescrizione").InnerText);
             Assert.Equal("ordine.txt", doc.SelectSingleNode("//Allegati/NomeAttachment").InnerText);
         }
 

@@ -373,6 +373,7 @@ namespace FatturaElettronicaCommon
             if (optionalFields == null)
             {
                 var ordineList = doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/DatiDDT");
+                awsDatiDDTParser(doc, ordineList);
             }
 
             //salva il documento xml
