@@ -19,11 +19,7 @@ namespace FatturaElettronicaDB.Model.Base
         protected DateTime? stringToSystemDateTime(string text)
         {
             DateTime d;
-            if (string.IsNullOrWhiteSpace(text) ||
-                !DateTime.TryParseExact(text.Trim(), new[] { FormatoDataOra, FormatoData, "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss.FFFFFFF" },
-                    CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
-                return null;
-            return d;
+            return DateTime.TryParseExact(text, FormatoDataOra, CultureInfo.InvariantCulture, DateTimeStyles.None, out d) ? d : (DateTime?)null;
         }
 
         protected string systemDateTimeToString(DateTime value)
@@ -34,10 +30,7 @@ namespace FatturaElettronicaDB.Model.Base
         protected DateTime? stringToSystemDate(string text)
         {
             DateTime d;
-            if (text == null || text.Length < 10 ||
-                !DateTime.TryParseExact(text.Substring(0, 10), FormatoData, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
-                return null;
-            return d;
+            return DateTime.TryParseExact(text, FormatoData, CultureInfo.InvariantCulture, DateTimeStyles.None, out d) ? d : (DateTime?)null;
         }
 
         protected string systemDateToString(DateTime value)
@@ -70,8 +63,6 @@ namespace FatturaElettronicaDB.Model.Base
             if (value == null) return "NULL";
             if (value is string s) return "'" + s.Replace("'", "''") + "'";
             if (value is bool b) return b ? "1" : "0";
-            if (value is DateTime d) return "'" + d.ToString(FormatoDataOra, CultureInfo.InvariantCulture) + "'";
-            if (value is Enum) return Convert.ToInt64(value).ToString(CultureInfo.InvariantCulture);
             return Convert.ToString(value, CultureInfo.InvariantCulture);
         }
     }
