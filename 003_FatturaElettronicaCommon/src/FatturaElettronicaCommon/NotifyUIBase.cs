@@ -44,15 +44,9 @@ namespace FatturaElettronicaCommon
 
         protected void SetValue<T>(Expression<Func<T>> property, T value)
         {
-            var nome = nomeProprieta(property);
-            object old;
-            if (_values.TryGetValue(nome, out old) ? Equals(old, value) : Equals(default(T), value))
-            {
-                _values[nome] = value;
-                return;
-            }
-            _values[nome] = value;
-            Saved = false;
+            if (!Equals(GetValue(property), value))
+                Saved = false;
+            _values[nomeProprieta(property)] = value;
         }
 
         protected void RaisePropertyChanged<T>(Expression<Func<T>> property)
@@ -67,8 +61,7 @@ namespace FatturaElettronicaCommon
 
         static string nomeProprieta(LambdaExpression property)
         {
-            var body = property.Body as UnaryExpression;
-            return ((MemberExpression)(body != null ? body.Operand : property.Body)).Member.Name;
+            return ((MemberExpression)property.Body).Member.Name;
         }
     }
 }
