@@ -47,11 +47,7 @@ namespace FatturaElettronica.Common
                 w.WriteEndElement();
                 return;
             }
-            string text;
-            if (value == null) return;
-            else if (value is decimal d) text = d.ToString("0.00######", CultureInfo.InvariantCulture);
-            else if (value is DateTime dt) text = dt.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
-            else text = Convert.ToString(value, CultureInfo.InvariantCulture);
+            var text = value is decimal d ? d.ToString("0.00######", CultureInfo.InvariantCulture) : Convert.ToString(value, CultureInfo.InvariantCulture);
             if (!string.IsNullOrEmpty(text)) w.WriteElementString(name, text);
         }
     }
