@@ -775,7 +775,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 // Walks up a fixed DataGrid visual tree: cell, cells panel, items presenter, cells
                 // presenter, selective scrolling grid, border, row. The casts assume this exact
                 // template.
-                if (textBox.Parent.GetType() == typeof(DataGridCell))
+                if (textBox.Parent?.GetType() == typeof(DataGridCell))
                 {
                     var preso = VisualTreeHelper.GetParent((DataGridCell)textBox.Parent);
                     if (preso != null)
