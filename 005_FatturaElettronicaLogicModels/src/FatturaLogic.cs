@@ -235,7 +235,7 @@ namespace FatturaElettronicaLogic
         /// Waiting for the SdI; an invoice to a public administration also waits, once delivered or
         /// while delivery is retried, for the administration's answer.
         /// </summary>
-        internal static bool inAttesa(FatturaArubaOut f)
+        private static bool inAttesa(FatturaArubaOut f)
         {
             var s = (InvoiceStatus)f.InvoiceStatus;
             return s == InvoiceStatus.Sospesa || s == InvoiceStatus.PresaInCarico || s == InvoiceStatus.Inviata
@@ -281,7 +281,7 @@ namespace FatturaElettronicaLogic
                 return DateTime.TryParse(db.GetImpostazione(chiave), CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, out t) ? t : DateTime.MinValue;
         }
 
-        internal static void salvaUltimo(ProfiloUtente p, int anno, string chiave, DateTime t)
+        private static void salvaUltimo(ProfiloUtente p, int anno, string chiave, DateTime t)
         {
             using (var db = userDb(p, anno))
                 db.SetImpostazione(chiave, t.ToString("o", CultureInfo.InvariantCulture));
@@ -442,7 +442,7 @@ namespace FatturaElettronicaLogic
 
         /// <summary>
         /// The document total of a local invoice file; a simplified invoice has the amounts of its
-        /// lines instead. Without the file the total is 0.
+        /// lines instead. Without the file, or a total, it is 0.
         /// </summary>
         private static decimal totaleDocumento(string percorso)
         {
@@ -452,7 +452,7 @@ namespace FatturaElettronicaLogic
             var doc = new XmlDocument();
             doc.Load(xmlLeggibile(percorso));
             var importi = doc.GetElementsByTagName("ImportoTotaleDocumento");
-            if (importi.Count == 0)
+            if (doc.DocumentElement.LocalName == "FatturaElettronicaSemplificata")
                 importi = doc.GetElementsByTagName("Importo");
             return importi.Cast<XmlNode>().Sum(x => decimal.Parse(x.InnerText, CultureInfo.InvariantCulture));
         }
@@ -464,14 +464,17 @@ namespace FatturaElettronicaLogic
         public Task EsportaFattureCartella(ProfiloUtente p, List<FatturaMetadata> fatture, StatoFattura stato, string cartella, bool esportaFirmate, bool includiMetadati, CancellationToken ct)
         {
             Directory.CreateDirectory(cartella);
-            return esporta(p, fatture, stato, esportaFirmate, includiMetadati, ct, (file, nome) => File.Copy(file, Path.Combine(cartella, nome), true));
+            return Task.Run(() => esporta(p, fatture, stato, esportaFirmate, includiMetadati, ct, (file, nome) => File.Copy(file, Path.Combine(cartella, nome), true)));
         }
 
-        public async Task EsportaFattureZip(ProfiloUtente p, List<FatturaMetadata> fatture, StatoFattura stato, string zipPath, bool esportaFirmate, bool includiMetadati, CancellationToken ct)
+        public Task EsportaFattureZip(ProfiloUtente p, List<FatturaMetadata> fatture, StatoFattura stato, string zipPath, bool esportaFirmate, bool includiMetadati, CancellationToken ct)
         {
-            File.Delete(zipPath);
-            using (var zip = ZipFile.Open(zipPath, ZipArchiveMode.Create))
-                await esporta(p, fatture, stato, esportaFirmate, includiMetadati, ct, (file, nome) => zip.CreateEntryFromFile(file, nome));
+            return Task.Run(async () =>
+            {
+                File.Delete(zipPath);
+                using (var zip = ZipFile.Open(zipPath, ZipArchiveMode.Create))
+                    await esporta(p, fatture, stato, esportaFirmate, includiMetadati, ct, (file, nome) => zip.CreateEntryFromFile(file, nome));
+            });
         }
 
         /// <summary>

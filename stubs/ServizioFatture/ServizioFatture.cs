@@ -25,7 +25,7 @@ namespace StandIn
         readonly Dictionary<string, Tuple<string, DateTime>> _token = new Dictionary<string, Tuple<string, DateTime>>();
         readonly object _blocco = new object();
 
-        public int DurataToken = 1800;
+        const int DurataToken = 1800;
 
         public ServizioFatture(string cartella, int porta = 18081) : base(porta)
         {
@@ -65,21 +65,16 @@ namespace StandIn
                 if (parti.Length == 2)
                 {
                     int anno = int.Parse(r.QueryString["anno"]);
-                    var dal = r.QueryString["dal"] == null ? DateTime.MinValue : DateTime.Parse(r.QueryString["dal"], CultureInfo.InvariantCulture);
+                    var dal = r.QueryString["dal"] == null ? DateTime.MinValue : data(r.QueryString["dal"]);
                     return Risposta.Json(fatture(cartella).Select(f => descrivi(f, inviate))
-                        .Where(d => ((string)d["data"]).StartsWith(anno + "-") && (DateTime)d["ultimaModificaDT"] >= dal)
-                        .Select(d => { d.Remove("ultimaModificaDT"); return d; }).ToList());
+                        .Where(d => ((string)d["data"]).StartsWith(anno + "-") && data(d["ultimaModifica"]) >= dal).ToList());
                 }
 
                 var file = fatture(cartella).FirstOrDefault(f => id(f) == parti[2]);
                 if (file == null)
                     return Risposta.Errore(404, "0404", "Fattura non trovata: " + parti[2]);
                 if (parti.Length == 3 && r.HttpMethod == "GET")
-                {
-                    var d = descrivi(file, inviate);
-                    d.Remove("ultimaModificaDT");
-                    return Risposta.Json(d);
-                }
+                    return Risposta.Json(descrivi(file, inviate));
                 if (parti.Length == 4 && parti[3] == "file" && r.HttpMethod == "GET")
                     return Risposta.Json(new Dictionary<string, object> { { "nomeFile", Path.GetFileName(file) }, { "contenuto", Convert.ToBase64String(File.ReadAllBytes(file)) } });
                 if (parti.Length == 4 && parti[3] == "accettazione" && r.HttpMethod == "POST" && !inviate)
@@ -105,7 +100,7 @@ namespace StandIn
             var token = Guid.NewGuid().ToString("N");
             lock (_blocco)
                 _token[token] = Tuple.Create(utente, DateTime.Now.AddSeconds(DurataToken));
-            return Risposta.Json(new Dictionary<string, object> { { "access_token", token }, { "token_type", "bearer" }, { "expires_in", DurataToken }, { "userName", utente } });
+            return Risposta.Json(new Dictionary<string, object> { { "access_token", token }, { "token_type", "bearer" }, { "expires_in", DurataToken } });
         }
 
         Risposta carica(string cartella, string corpo)
@@ -130,7 +125,6 @@ namespace StandIn
             var file = Path.Combine(cartella, nome);
             File.WriteAllBytes(file, contenuto);
             var d = descrivi(file, true);
-            d.Remove("ultimaModificaDT");
             d["codice"] = "0000";
             d["descrizione"] = "Fattura caricata";
             return Risposta.Json(d);
@@ -156,13 +150,11 @@ namespace StandIn
             var doc = leggi(File.ReadAllBytes(file), file);
             var notifiche = notificheDi(file);
             var parte = inviata ? "CessionarioCommittente/" : "CedentePrestatore/";
-            var ultima = notifiche.Select(n => (DateTime)n["dataDT"]).Concat(new[] { File.GetLastWriteTime(file) }).Max();
+            var ultima = notifiche.Select(n => data(n["data"])).Concat(new[] { File.GetLastWriteTime(file) }).Max();
             var stato = inviata ? "Inviata" : "Ricevuta";
             if (inviata)
                 foreach (var n in notifiche)
                     stato = statoDa((string)n["tipo"], (string)n["esito"]) ?? stato;
-            foreach (var n in notifiche)
-                n.Remove("dataDT");
             return new Dictionary<string, object>
             {
                 { "id", id(file) },
@@ -173,7 +165,6 @@ namespace StandIn
                 { "numero", testo(doc, "DatiGeneraliDocumento/Numero") },
                 { "stato", stato },
                 { "ultimaModifica", iso(ultima) },
-                { "ultimaModificaDT", ultima },
                 { "dataInvio", iso(File.GetLastWriteTime(file)) },
                 { "denominazione", testo(doc, parte + "Denominazione") ?? (testo(doc, parte + "Cognome") + " " + testo(doc, parte + "Nome")) },
                 { "paese", testo(doc, parte + "IdFiscaleIVA/IdPaese") },
@@ -214,7 +205,6 @@ namespace StandIn
                         { "tipo", x.m.Groups[2].Value },
                         { "numero", x.m.Groups[3].Value },
                         { "data", iso(File.GetLastWriteTime(x.n)) },
-                        { "dataDT", File.GetLastWriteTime(x.n) },
                         { "esito", testo(doc, "Esito") ?? "" },
                         { "messageId", messageId },
                         { "idSdi", testo(doc, "IdentificativoSdI") },
@@ -263,6 +253,11 @@ namespace StandIn
         static string iso(DateTime data)
         {
             return data.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture);
+        }
+
+        static DateTime data(object testo)
+        {
+            return DateTime.Parse((string)testo, CultureInfo.InvariantCulture);
         }
     }
 }

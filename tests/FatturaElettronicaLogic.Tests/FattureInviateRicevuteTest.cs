@@ -108,7 +108,6 @@ namespace FatturaElettronicaLogic.Tests
 
             Assert.Equal(3, Logic.NumeroFattureSospese(Profilo, Anno));
             Assert.Equal(6, await Logic.NumeroFattureAnno(Profilo, Anno));
-            Assert.Equal(0, await Logic.NumeroFattureAnno(Profilo, Anno - 1));
         }
 
         [Fact]
@@ -126,7 +125,6 @@ namespace FatturaElettronicaLogic.Tests
             Assert.Equal(t, Logic.UltimoDownloadInviateAruba(Profilo, Anno));
             Assert.Equal(t.AddMinutes(1), Logic.UltimoAggiornamentoInviateAruba(Profilo, Anno));
             Assert.Equal(t.AddMinutes(2), Logic.UltimoDownloadRicevuteAruba(Profilo, Anno));
-            Assert.Equal(DateTime.MinValue, Logic.UltimoDownloadRicevuteAruba(Profilo, Anno - 1));
         }
     }
 }

@@ -161,7 +161,7 @@ namespace FatturaElettronicaLogic.Tests
             Assert.Equal("Scartata", Logic.CaricaMetadataFattureInviate(Profilo, Anno, 7).Single().ValoreStato);
             Assert.Equal(0, Logic.NumeroFattureSospese(Profilo, Anno));
             using (var db = Db())
-                Assert.Equal(1, db.Database.SqlQuery<int>("SELECT COUNT(*) FROM ErroreNotifica WHERE MessageId = 31 AND Codice = '00404'").Single());
+                Assert.Equal(1, db.Database.SqlQuery<int>("SELECT COUNT(*) FROM ErroreNotifica WHERE MessageId = @p0 AND Codice = @p1", 31, "00404").Single());
         }
 
         [Fact]
@@ -234,8 +234,11 @@ namespace FatturaElettronicaLogic.Tests
             await Logic.DownloadFattureInviate(Profilo, Anno, DateTime.MinValue, true);
             using (var db = Db())
             {
-                Assert.Equal(token, db.LoginAruba.Single().AccessToken);
-                db.Database.ExecuteSqlCommand("UPDATE LoginAruba SET AccessToken = 'scaduto', Expires = @p0", DateTime.Now.AddMinutes(-1));
+                var login = db.LoginAruba.Single();
+                Assert.Equal(token, login.AccessToken);
+                login.AccessToken = "scaduto";
+                login.Expires = DateTime.Now.AddMinutes(-1);
+                db.SaveChanges();
             }
             await Logic.DownloadFattureInviate(Profilo, Anno, DateTime.MinValue, true);
             using (var db = Db())
