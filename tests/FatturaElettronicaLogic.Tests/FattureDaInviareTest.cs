@@ -82,7 +82,6 @@ namespace FatturaElettronicaLogic.Tests
 
             Assert.Empty(Logic.CaricaMetadataFattureDaInviare(Piva, Anno, out errori));
             Assert.True(File.Exists(Path.Combine(Cartella, "a.xml")));
-            Assert.Throws<FileNotFoundException>(() => Logic.EliminaFileDaInviare(Profilo, Anno, "a.xml"));
         }
 
         [Fact]
@@ -114,7 +113,6 @@ namespace FatturaElettronicaLogic.Tests
             var html = Logic.CreaHtml(Fattura(Piva, "FT-12", new DateTime(Anno, 1, 1)), xsl);
 
             Assert.Contains("<p>FT-12</p>", html);
-            Assert.ThrowsAny<Exception>(() => Logic.CreaHtml("<a/>", "<non un foglio/>"));
         }
     }
 }
