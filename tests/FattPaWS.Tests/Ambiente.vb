@@ -58,10 +58,10 @@ Public Class Ambiente
     End Function
 
     ''' <summary>Copies the signed sample invoice into the invoice folder.</summary>
-    Public Function Firmata(nome As String) As String
+    Public Function Firmata(nome As String) As FatturaXml
         Dim p As String = Path.Combine(Fatture, nome)
         File.Copy("data/fattura.xml.p7m", p)
-        Return p
+        Return New FatturaXml(p)
     End Function
 
     Public Function Log(f As FatturaXml) As String

@@ -8,15 +8,16 @@ Public Class FatturaXmlTests
     <Fact>
     Public Sub FatturaXml_ReadsTheInvoice_FromXmlAndFromP7m()
         Dim amb As New Ambiente()
-        Dim p7m As String = amb.Firmata("b.xml.p7m")
+        Dim xml = amb.Fattura("a.xml")
+        Dim p7m = amb.Firmata("b.xml.p7m")
 
-        For Each f In {amb.Fattura("a.xml"), New FatturaXml(p7m)}
+        For Each f In {xml, p7m}
             Assert.Equal({"01234567890", "00042", "17", "2026-12-01", "Comune di Prova", "Via Roma 1 Roma RM", ""},
                          {f.PivaCedentePrestatore, f.Protocollo, f.NumeroFattura, f.DataFattura, f.Destinatario, f.Sede, f.NomeAllegato})
             Assert.Equal(New FileInfo(f.FilePath).Length, f.Dimensione)
         Next
-        Assert.False(New FatturaXml(Path.Combine(amb.Fatture, "a.xml")).Firmato)
-        Assert.True(New FatturaXml(p7m).Firmato)
+        Assert.False(xml.Firmato)
+        Assert.True(p7m.Firmato)
     End Sub
 
     <Fact>
@@ -47,10 +48,9 @@ Public Class FatturaXmlTests
     <Fact>
     Public Sub Allegato_OnASignedInvoice_IsRefused()
         Dim amb As New Ambiente()
-        Dim p7m As String = amb.Firmata("b.xml.p7m")
-        Dim f As New FatturaXml(p7m)
+        Dim f = amb.Firmata("b.xml.p7m")
 
         Assert.Throws(Of InvalidOperationException)(Sub() f.NomeAllegato = "contratto.pdf")
-        Assert.Equal(File.ReadAllBytes("data/fattura.xml.p7m"), File.ReadAllBytes(p7m))
+        Assert.Equal(File.ReadAllBytes("data/fattura.xml.p7m"), File.ReadAllBytes(f.FilePath))
     End Sub
 End Class

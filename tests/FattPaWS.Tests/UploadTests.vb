@@ -49,15 +49,14 @@ Public Class UploadTests
     <Fact>
     Public Sub UploadFatturaSigned_SendsTheP7m()
         Dim amb As New Ambiente()
-        Dim p As String = amb.Firmata("IT01234567890_00042.xml.p7m")
-        Dim f As New FatturaXml(p)
+        Dim f = amb.Firmata("IT01234567890_00042.xml.p7m")
         Dim logic As New FattPaLogic()
 
         Dim r = logic.UploadFatturaSigned(f)
 
         Assert.Equal("0000", r.returnCode)
         Assert.EndsWith(".xml.p7m", r.uploadFilename)
-        Assert.Equal(File.ReadAllBytes(p), File.ReadAllBytes(Path.Combine(_servizio.Archivio, r.uploadFilename)))
+        Assert.Equal(File.ReadAllBytes(f.FilePath), File.ReadAllBytes(Path.Combine(_servizio.Archivio, r.uploadFilename)))
         Assert.Equal(GlobalFattPA.STATO_InCarico, logic.StatoFattura(f))
     End Sub
 
