@@ -238,7 +238,7 @@ namespace FatturaElettronicaLogic
         private static bool inAttesa(FatturaArubaOut f)
         {
             var s = (InvoiceStatus)f.InvoiceStatus;
-            return s == InvoiceStatus.Sospesa || s == InvoiceStatus.PresaInCarico || s == InvoiceStatus.Inviata
+            return nelFiltro(StatoFatturaFiltro.AttesaSDI, f.InvoiceStatus)
                 || (f.InvoiceType == FatturaElettronica.Defaults.FormatoTrasmissione.PubblicaAmministrazione
                     && (s == InvoiceStatus.Consegnata || s == InvoiceStatus.NonConsegnata));
         }
