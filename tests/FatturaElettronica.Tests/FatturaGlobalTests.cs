@@ -39,8 +39,9 @@ namespace FatturaElettronica.Tests
         [Fact]
         public void EstraiP7MRestituisceIlDocumentoFirmato()
         {
-            var xml = Encoding.UTF8.GetBytes(File.ReadAllText(Dati.Copia(Dati.Fpr)));
-            var p7m = Path.Combine(Path.GetDirectoryName(Dati.Copia(Dati.Fpr)), "IT01234567890_FPR02.xml.p7m");
+            var fpr = Dati.Copia(Dati.Fpr);
+            var xml = Encoding.UTF8.GetBytes(File.ReadAllText(fpr));
+            var p7m = Path.Combine(Path.GetDirectoryName(fpr), "IT01234567890_FPR02.xml.p7m");
             File.WriteAllBytes(p7m, firma(xml));
             var destinazione = Path.Combine(Path.GetDirectoryName(p7m), "estratti");
 
