@@ -326,16 +326,19 @@ namespace FatturaElettronicaLogic
                     var notificheXml = db.NotificheXml.ToList();
                     List<FatturaAruba> fatture;
                     List<NotificaAruba> notifiche;
+                    string cartella;
                     if (inviateRicevute == StatoFattura.Ricevuta)
                     {
                         fatture = db.FattureRicevute.ToList().Cast<FatturaAruba>().ToList();
                         notifiche = db.NotificheFattureRicevute.ToList().Cast<NotificaAruba>().ToList();
+                        cartella = FatturaGlobal.FattureRicevutePath(p.PartitaIva, anno);
                     }
                     else
                     {
                         fatture = raggruppaInvii(db.FattureInviate.ToList()).Select(g => g[0])
                             .Where(f => nelFiltro(stato, f.InvoiceStatus)).Cast<FatturaAruba>().ToList();
                         notifiche = db.NotificheFattureInviate.ToList().Cast<NotificaAruba>().ToList();
+                        cartella = FatturaGlobal.FattureInviatePath(p.PartitaIva, anno);
                     }
 
                     int n = 0;
@@ -357,7 +360,6 @@ namespace FatturaElettronicaLogic
                             continue;
 
                         var descrizione = InvoiceStatusDescription.FromInvoiceStatus((InvoiceStatus)f.InvoiceStatus);
-                        var cartella = f is FatturaArubaIn ? FatturaGlobal.FattureRicevutePath(p.PartitaIva, anno) : FatturaGlobal.FattureInviatePath(p.PartitaIva, anno);
                         riga.Riga = new ReportRiga
                         {
                             NumeroDocumento = f.InvoiceNumber,
