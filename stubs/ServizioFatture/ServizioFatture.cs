@@ -196,7 +196,8 @@ namespace StandIn
                 .OrderBy(x => File.GetLastWriteTime(x.n)).ThenBy(x => x.m.Groups[3].Value)
                 .Select(x =>
                 {
-                    var doc = leggi(File.ReadAllBytes(x.n), x.n);
+                    var contenuto = File.ReadAllBytes(x.n);
+                    var doc = leggi(contenuto, x.n);
                     long messageId;
                     long.TryParse(testo(doc, "MessageId"), out messageId);
                     return new Dictionary<string, object>
@@ -208,7 +209,7 @@ namespace StandIn
                         { "esito", testo(doc, "Esito") ?? "" },
                         { "messageId", messageId },
                         { "idSdi", testo(doc, "IdentificativoSdI") },
-                        { "contenuto", Convert.ToBase64String(File.ReadAllBytes(x.n)) }
+                        { "contenuto", Convert.ToBase64String(contenuto) }
                     };
                 }).ToList();
         }
