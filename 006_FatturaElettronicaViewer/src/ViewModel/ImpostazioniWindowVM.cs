@@ -32,10 +32,12 @@ namespace FatturaElettronicaViewer.ViewModel
             _window = window;
             _logic = new FatturaLogic(this);
             _db = GlobalDbContext.Instance();
-            Profili = new ObservableCollection<ProfiloUtente>(_db.ProfiliUtente.OrderBy(p => p.Posizione).ToList());
+            // The profiles of the main window's tree, in its order, attached so that Salva writes
+            // their edits.
+            Profili = new ObservableCollection<ProfiloUtente>(_logic.ListaProfiliUtente());
             foreach (var p in Profili)
             {
-                p.SetIsSalvato(true);
+                _db.ProfiliUtente.Attach(p);
             }
             Lotti = new ObservableCollection<LottoFatture>();
             ProfiloSelezionato = Profili.FirstOrDefault();
