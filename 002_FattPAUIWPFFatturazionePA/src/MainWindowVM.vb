@@ -274,10 +274,10 @@ Public Class MainWindowVM
     End Sub
 
     Public Sub BtnRimuoviAllegato_Click()
-        _selectedItem.RimuoviAllegato()
         Dim ini As IniFile = GlobalFattPA.IniFile
 
         Try
+            _selectedItem.RimuoviAllegato()
 
             LoadListaFile()
 

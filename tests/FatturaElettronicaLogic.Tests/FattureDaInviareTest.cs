@@ -107,12 +107,17 @@ namespace FatturaElettronicaLogic.Tests
         [Fact]
         public void CreaHtml_TrasformaIlTestoXmlConIlFoglioDiStile()
         {
-            var xsl = "<xsl:stylesheet version=\"1.0\" xmlns:xsl=\"http://www.w3.org/1999/XSL/Transform\"><xsl:output method=\"html\"/>" +
-                "<xsl:template match=\"/\"><html><body><p><xsl:value-of select=\"//Numero\"/></p></body></html></xsl:template></xsl:stylesheet>";
+            var percorso = Sorgente("anteprima.xml", Fattura(Piva, "FT-12", new DateTime(Anno, 1, 1)).Replace("</DatiGenerali>",
+                "<DatiDDT><NumeroDDT>D-45</NumeroDDT><DataDDT>2025-03-18</DataDDT><RiferimentoNumeroLinea>2</RiferimentoNumeroLinea></DatiDDT></DatiGenerali>" +
+                "<DatiBeniServizi><DettaglioLinee><NumeroLinea>1</NumeroLinea><Descrizione>Prima riga</Descrizione></DettaglioLinee>" +
+                "<DettaglioLinee><NumeroLinea>2</NumeroLinea><Descrizione>Seconda riga</Descrizione></DettaglioLinee></DatiBeniServizi>"));
+            FatturaGlobal.ASWParseFattXmlFile(percorso);
 
-            var html = Logic.CreaHtml(Fattura(Piva, "FT-12", new DateTime(Anno, 1, 1)), xsl);
+            var html = Logic.CreaHtml(File.ReadAllText(percorso), File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FoglioStileAssoSoftware.xsl")));
 
-            Assert.Contains("<p>FT-12</p>", html);
+            Assert.Contains("FT-12", html);
+            var ddt = html.IndexOf("DDT D-45 del 18/03/2025");
+            Assert.InRange(ddt, html.IndexOf("Prima riga"), html.IndexOf("Seconda riga"));
         }
     }
 }

@@ -43,6 +43,9 @@
           <table>
             <tr><th>Descrizione</th><th>Quantità</th><th>Prezzo unitario</th><th>Importo</th><th>IVA %</th></tr>
             <xsl:for-each select="DatiBeniServizi/DettaglioLinee | DatiBeniServizi[Descrizione]">
+              <xsl:for-each select="*[starts-with(local-name(), 'OpzPreLinea')]/textDescrizione">
+                <tr><td colspan="5"><xsl:value-of select="." /></td></tr>
+              </xsl:for-each>
               <tr>
                 <td><xsl:value-of select="Descrizione" /></td>
                 <td class="num"><xsl:value-of select="Quantita" /><xsl:text> </xsl:text><xsl:value-of select="UnitaMisura" /></td>
