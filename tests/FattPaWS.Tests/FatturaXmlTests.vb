@@ -51,6 +51,7 @@ Public Class FatturaXmlTests
         Dim f = amb.Firmata("b.xml.p7m")
 
         Assert.Throws(Of InvalidOperationException)(Sub() f.NomeAllegato = "contratto.pdf")
+        Assert.Equal("", f.NomeAllegato)
         Assert.Equal(File.ReadAllBytes("data/fattura.xml.p7m"), File.ReadAllBytes(f.FilePath))
     End Sub
 End Class

@@ -111,6 +111,8 @@ namespace FatturaElettronica.Tests
         public void ASWParseTieneUnSoloRiferimentoDDTPerLineaEsistente()
         {
             var path = Dati.Copia(Dati.Fpr);
+            File.WriteAllText(path, File.ReadAllText(path).Replace("<DatiDDT>",
+                "<DatiOrdineAcquisto><RiferimentoNumeroLinea>1</RiferimentoNumeroLinea><IdDocumento>4500012</IdDocumento><Data>2025-03-02</Data><CodiceCIG>Z1A2B3C4D5</CodiceCIG></DatiOrdineAcquisto><DatiDDT>"));
             FatturaGlobal.ASWParseFattXmlFile(path);
 
             var doc = new XmlDocument();
@@ -119,6 +121,7 @@ namespace FatturaElettronica.Tests
             Assert.Equal(1, riferimenti.Count);
             Assert.Equal("1", riferimenti[0].InnerText);
             Assert.Equal("DDT 7 del 10/03/2024", doc.SelectSingleNode("//DettaglioLinee[NumeroLinea='1']/OpzPreLineaDatiDDT/textDescrizione").InnerText);
+            Assert.Equal("OA*: Rif.Doc. 4500012 del 02/03/2025 CIG: Z1A2B3C4D5", doc.SelectSingleNode("//DettaglioLinee[NumeroLinea='1']/OpzPreLineaDatiOrdineAcquisto/textDescrizione").InnerText);
             Assert.Equal("ordine.txt", doc.SelectSingleNode("//Allegati/NomeAttachment").InnerText);
         }
 

@@ -374,6 +374,8 @@ namespace FatturaElettronicaCommon
             {
                 var ordineList = doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/DatiDDT");
                 awsDatiDDTParser(doc, ordineList);
+                foreach (var tag in new[] { "DatiOrdineAcquisto", "DatiContratto", "DatiFattureCollegate" })
+                    awsDatiGeneraliParser(tag, doc, doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/" + tag));
             }
 
             //salva il documento xml

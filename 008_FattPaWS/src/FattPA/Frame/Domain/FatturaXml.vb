@@ -57,6 +57,7 @@ Namespace FattPA.Frame.Domain
                 Return _nomeAllegato
             End Get
             Set(value As String)
+                NonFirmata()
                 Dim vecchio As String = _nomeAllegato
                 _nomeAllegato = value
                 ScriviAllegato(vecchio)
@@ -69,6 +70,7 @@ Namespace FattPA.Frame.Domain
                 Return _allegato
             End Get
             Set(value As String)
+                NonFirmata()
                 _allegato = value
                 ScriviAllegato(_nomeAllegato)
             End Set
@@ -79,12 +81,14 @@ Namespace FattPA.Frame.Domain
                 Return _descrizioneAllegato
             End Get
             Set(value As String)
+                NonFirmata()
                 _descrizioneAllegato = value
                 ScriviAllegato(_nomeAllegato)
             End Set
         End Property
 
         Public Sub RimuoviAllegato()
+            NonFirmata()
             Dim nome As String = _nomeAllegato
             _nomeAllegato = ""
             _allegato = ""
@@ -94,11 +98,9 @@ Namespace FattPA.Frame.Domain
 
         ''' <summary>
         ''' Toglie dal file il blocco Allegati col nome dato e, se c'è un nome, scrive in fondo al corpo
-        ''' il blocco con i valori attuali. Una fattura firmata non si modifica.
+        ''' il blocco con i valori attuali.
         ''' </summary>
         Private Sub ScriviAllegato(ByVal nome As String)
-            If Firmato Then Throw New InvalidOperationException("La fattura firmata " & FileName & " non può essere modificata.")
-
             Dim doc As XDocument = Leggi()
             Dim body As XElement = Elemento(doc.Root, "FatturaElettronicaBody")
             body.Elements().Where(Function(e) e.Name.LocalName = "Allegati" AndAlso Valore(e, "NomeAttachment") = nome).Remove()
@@ -113,6 +115,11 @@ Namespace FattPA.Frame.Domain
 
             doc.Save(FilePath, SaveOptions.DisableFormatting)
             Dimensione = New FileInfo(FilePath).Length
+        End Sub
+
+        ' Una fattura firmata non si modifica: si rifiuta prima che cambi un valore.
+        Private Sub NonFirmata()
+            If Firmato Then Throw New InvalidOperationException("La fattura firmata " & FileName & " non può essere modificata.")
         End Sub
 
         Private Function Leggi() As XDocument
