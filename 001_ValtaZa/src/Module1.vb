@@ -6,8 +6,8 @@ Imports Newtonsoft.Json
 Module Module1
 
     Dim _wwwServer As String = "http://localhost:81/WellaTro/REST/"
-    Dim _loginUser As String = "demo_user"
-    Dim _loginPass As String = "<password>"
+    Dim _loginUser As String = ConfigurationManager.AppSettings("loginUser")
+    Dim _loginPass As String = ConfigurationManager.AppSettings("loginPass")
     ''' <summary>
     ''' These three are set only by initializeParams, so they must be filled before any request is
     ''' built.
@@ -305,7 +305,7 @@ Module Module1
                 callback(getUpdateFilesRespJson.status, Nothing)
             Else
                 Console.WriteLine("Reperimento file per l'aggiornamento delle tabelle - " & getUpdateFilesRespJson.message)
-                callback(0, getUpdateFilesRespJson.data)
+                callback(0, If(getUpdateFilesRespJson.data, New String() {}))
             End If
 
         Catch ex As Exception
@@ -371,8 +371,11 @@ Module Module1
 
     Private Sub updateTableFromFiles(csrf As String, filesList As List(Of String), totFiles As Integer, callback As Action)
 
-        ' filesList must not be empty. getUpdateFilesAttempt passes a list here only on status 0,
-        ' but the list can still be empty.
+        ' getUpdateFilesAttempt passes a list here only on status 0, but the list can still be empty.
+        If filesList.Count = 0 Then
+            callback.Invoke()
+            Return
+        End If
         Dim updateFile As String = filesList.First
         filesList.Remove(updateFile)
         Console.WriteLine("Aggiornamento tabella da " & updateFile & " " & totFiles - filesList.Count & " di " & totFiles)
@@ -380,9 +383,7 @@ Module Module1
         updateTableAttempt(csrf, 1, updateFile,
             Sub()
                 If filesList.Count > 0 Then
-                    ' The remaining count is passed as the new total, so later progress lines
-                    ' count against what is left.
-                    updateTableFromFiles(csrf, filesList, filesList.Count, callback)
+                    updateTableFromFiles(csrf, filesList, totFiles, callback)
                 Else
                     callback.Invoke()
                 End If
@@ -392,8 +393,11 @@ Module Module1
 
     Private Sub loadFiles(csrf As String, files As List(Of FileData), attempt As Integer, totFiles As Integer, callback As Action)
 
-        ' files must not be empty, because First throws on an empty list and the message ends up
-        ' in Main's handler.
+        ' An empty FTP folder has nothing to load: the run goes on to the logout.
+        If files.Count = 0 Then
+            callback.Invoke()
+            Return
+        End If
         Dim file As FileData = files.First
         ' The list is shared by every recursive call. Removing the head is what advances the loop,
         ' and totFiles - files.Count gives the position. With 3 files, after the first removal
@@ -435,7 +439,7 @@ Module Module1
                                 ' exception.
                                 If attempt < _maxAttempts + 1 Then
                                     attempt += 1
-                                    loadFiles(csrf, files, attempt, files.Count, callback)
+                                    loadFiles(csrf, files, attempt, totFiles, callback)
                                 Else
                                     Throw New Exception("Errore caricamento file da ftp - " & serverFilename)
                                 End If
@@ -450,6 +454,10 @@ Module Module1
 
     Private Sub loadImages(csrf As String, filesList As List(Of FileData), attemptLoadFtpImage As Integer, totFiles As Integer, callback As Action)
 
+        If filesList.Count = 0 Then
+            callback.Invoke()
+            Return
+        End If
         Dim file As FileData = filesList.First
         filesList.Remove(file)
         Dim ftpFilename As String = _ftpSubfolder & "/" & file.file
@@ -476,6 +484,8 @@ Module Module1
                                 If attemptLoadFtpImage < _maxAttempts + 1 Then
                                     attemptLoadFtpImage += 1
                                     loadImages(csrf, filesList, attemptLoadFtpImage, totFiles, callback)
+                                Else
+                                    Throw New Exception("Errore caricamento file da ftp - " & serverFilename)
                                 End If
                             End If
                         End Sub)

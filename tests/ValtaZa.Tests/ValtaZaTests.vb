@@ -93,6 +93,29 @@ Public Class ValtaZaTests
         Assert.Empty(Directory.GetFiles(Path.Combine(_data, "orders", "pending")))
     End Sub
 
+    <Theory>
+    <InlineData("giacenze")>
+    <InlineData("img")>
+    Public Sub EmptyFtpFolder_LogsOutWithoutError(job As String)
+        For Each f In Directory.GetFiles(Path.Combine(_data, "ftp", job))
+            File.Delete(f)
+        Next
+
+        Dim output = Run(job)
+
+        Assert.Contains("Logged Out", output)
+        Assert.DoesNotContain("errore", output)
+    End Sub
+
+    <Fact>
+    Public Sub ImageLoadRefused_IsRetriedThenEndsWithError()
+        File.WriteAllText(Path.Combine(_data, "Images"), "") ' a file where the images folder goes
+
+        Dim output = Run("img")
+
+        Assert.Contains("Si è verificato un errore: Errore caricamento file da ftp - Images/A001.png", output)
+    End Sub
+
     <Fact>
     Public Sub RefusedLogin_EndsWithLoginError()
         File.WriteAllText(Path.Combine(_data, "users.json"), "{ ""demo_user"": ""altra"" }")
