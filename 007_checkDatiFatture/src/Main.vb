@@ -31,6 +31,7 @@ Module Main
             ' Check esito controllo
             Dim oReader As New IO.StreamReader(sDiagLogFile)
             Dim sLine As String = oReader.ReadLine()
+            oReader.Close()
             Dim aLine() As String = sLine.Split("|")
 
             Dim sMessage As String
@@ -64,6 +65,7 @@ Module Main
                 ' Check esito controllo
                 oReader = New IO.StreamReader(sDiagLogFile2)
                 sLine = oReader.ReadLine()
+                oReader.Close()
                 aLine = sLine.Split("|")
                 If aLine(2) = "1" Then
                     sMessage = sMessage & Environment.NewLine & "La fornitura " & sArgs(1) & " presenta degli errori bloccanti"
