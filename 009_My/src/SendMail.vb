@@ -316,8 +316,8 @@ Module SendMail
                         Select Case tipo
                             Case "Mittente"
                                 DatiMessaggio.Mittente = parametro
-                                ' Without "<" there is no address part to take, so IndMittente
-                                ' and DisMittente stay empty.
+                                ' Without "<" the whole value is the address, with no display
+                                ' name.
                                 If Not parametro.IndexOf("<") = -1 Then
                                     If Not parametro.IndexOf("@", parametro.IndexOf("<")) = 0 Then
                                         ' For "AB <c@d>", IndexOf("<") is 3 and LastIndexOf(">")
@@ -326,6 +326,8 @@ Module SendMail
                                         DatiMessaggio.IndMittente = parametro.Substring(parametro.IndexOf("<") + 1, (parametro.LastIndexOf(">") - parametro.IndexOf("<")) - 1)
                                         DatiMessaggio.DisMittente = parametro.Substring(0, parametro.IndexOf("<")).Trim()
                                     End If
+                                Else
+                                    DatiMessaggio.IndMittente = parametro
                                 End If
                             Case "Destinatario"
                                 DatiMessaggio.Destinatario = parametro

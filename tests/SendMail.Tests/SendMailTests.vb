@@ -134,6 +134,16 @@ Public Class SendMailTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("<mittente@example.it>")>
+    <InlineData("mittente@example.it")>
+    Public Sub Ssl1TakesASenderWithoutDisplayName(mittente As String)
+        Using server As New SmtpTestServer(18027, tls.Certificate, tlsFromStart:=True)
+            Run({"-f", mittente, "-t", "dest@example.it", "-s", "localhost:18027", "-u", "Senza nome", "-m", "x", "-ssl1"}, pressBox:=True)
+            Assert.Equal("<mittente@example.it>", Assert.Single(server.Messages).From)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReceiptOptionAsksForReadReceipt()
         Using server As New SmtpTestServer(18028)
