@@ -90,6 +90,11 @@ Public Class UploadTests
         logic.UpdateListaFatureInviate()
         Assert.Equal("Sconosciuto", logic.StatoFattura(f))
 
+        ' An upload that the service no longer lists does not match it.
+        File.Delete(Path.Combine(_servizio.Archivio, nome))
+        logic.UpdateListaFatureInviate()
+        Assert.Equal(GlobalFattPA.STATO_NonCorrispondente, logic.StatoFattura(f))
+
         ' A later refused upload is the last block of the log.
         GlobalFattPA.IniFile.Piva = "00000000000"
         logic.UploadFattura(f)

@@ -154,7 +154,8 @@ Public Class FattPaLogic
     ''' </summary>
     Public Function StatoFattura(ByVal fatt As FatturaXml) As String
         ' With no log the invoice counts as not sent. If the last logged code is not OK, it counts
-        ' as a send error. Otherwise the status comes from the service list.
+        ' as a send error. Otherwise the status comes from the service list, and an upload that the
+        ' list lacks is not matching.
         Dim ret As String
 
         ' Trovo la fattura inviata nella lista delle fatture nella cartella log
@@ -208,6 +209,7 @@ Public Class FattPaLogic
                     Throw ex
                 End Try
 
+                If fileInviato.Count = 0 Then Return STATO_NonCorrispondente
                 Dim stato As String = fileInviato(0).status
                 Select Case stato
                     Case "inCarico"
@@ -430,7 +432,7 @@ Public Class FattPaLogic
 
             fileDialog.Filter = "File di configurazione (*.ini) | *.ini"
             fileDialog.Title = "Selezione file di configurazione"
-            fileDialog.InitialDirectory = Environment.SpecialFolder.MyComputer
+            fileDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer)
 
             If fileDialog.ShowDialog() = DialogResult.OK Then
 
@@ -491,6 +493,7 @@ Public Class FattPaLogic
 
         doc.Save(configFileName)
 
+        mySvc.Abort()
         mySvc = New FattPaWS.UploadServiceClient
 
     End Sub
