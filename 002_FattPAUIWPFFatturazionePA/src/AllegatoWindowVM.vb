@@ -124,7 +124,7 @@ Public Class AllegatoWindowVM
         fileSelect.CheckFileExists = True
         fileSelect.CheckPathExists = True
         fileSelect.Title = "FatturazionePA"
-        fileSelect.InitialDirectory = Environment.SpecialFolder.MyComputer
+        fileSelect.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer)
         If fileSelect.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             FilePath = fileSelect.FileName
 
@@ -231,7 +231,8 @@ Public Class AllegatoWindowVM
             inFile.Close()
         Catch ex As Exception
             Console.WriteLine("{0}", ex.Message)
-            Return ""
+            ' A file that cannot be read fails the save, so no empty attachment is stored.
+            Throw
         End Try
 
         Try

@@ -18,9 +18,9 @@ Class InvoiceSendWindow
             _vm = New MainWindowVM(Me)
         Catch ex As Exception
             ExceptionHandler(ex.Message)
+            ' The window cannot work without its view model, so the program ends after the message.
+            End
         End Try
-        ' If the view model constructor throws, only the message is shown and the window opens
-        ' with a Nothing DataContext.
         DataContext = _vm
     End Sub
 

@@ -14,9 +14,9 @@ Public Class SettingsWindowVM
     Public Sub New(ByRef callingWindow As Window)
         _logic = New FattPaLogic
         _myWin = callingWindow
-        ' Keeps the reference current at construction so BtnAnnulla_Click can put it back, undoing
-        ' a file loaded through SetIniPath.
-        _origIni = GlobalFattPA.IniFile
+        ' Keeps a copy of the settings at construction so BtnAnnulla_Click can put them back,
+        ' undoing both the edits made in place and a file loaded through SetIniPath.
+        _origIni = GlobalFattPA.IniFile?.Clone()
     End Sub
 
     Public Sub SetIniPath()
@@ -25,7 +25,7 @@ Public Class SettingsWindowVM
         MyOpenFileDialog.CheckPathExists = True
         MyOpenFileDialog.Filter = "Ini Files|*.ini"
         MyOpenFileDialog.Title = "FatturazionePA"
-        MyOpenFileDialog.InitialDirectory = Environment.SpecialFolder.MyComputer
+        MyOpenFileDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer)
 
         If MyOpenFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             Try
@@ -59,15 +59,15 @@ Public Class SettingsWindowVM
 
     Public Property SendTimeout() As String
         Get
-            ' Always rereads the stored config, so typed values reach it only in BtnSalva_Click.
-            _sendTimeout = _logic.GetSendTimeoutConfig()
+            ' Reads the stored config until a value is typed, which reaches it only in BtnSalva_Click.
+            If Not _sendTimeoutChanged Then _sendTimeout = _logic.GetSendTimeoutConfig()
             Return _sendTimeout
         End Get
         Set(value As String)
             ' Empty text gives 0, and text that is not a number makes Integer.Parse throw. For
-            ' example, "90" gives 90 seconds and "00:01:30".
+            ' example, "90" gives 90 seconds, saved as "00:01:30".
             _sendTimeoutInt = Integer.Parse(If(String.IsNullOrEmpty(value), 0, value))
-            _sendTimeout = TimeSpan.FromSeconds(_sendTimeoutInt).ToString()
+            _sendTimeout = _sendTimeoutInt.ToString()
             _sendTimeoutChanged = True
             RaisePropertyChanged(PROP_SendTimeout)
         End Set

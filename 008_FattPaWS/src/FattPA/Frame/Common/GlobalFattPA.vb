@@ -105,6 +105,10 @@ Namespace FattPA.Frame.Common.Ini
         Public Property Firmati As Boolean
         Public Property Attivazione As String
         Public Property Criptato As Boolean
+
+        Public Function Clone() As IniFile
+            Return CType(MemberwiseClone(), IniFile)
+        End Function
     End Class
 
 End Namespace
