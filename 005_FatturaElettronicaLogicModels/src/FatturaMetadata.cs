@@ -53,9 +53,9 @@ namespace FatturaElettronicaLogic.Models
             {
                 DenominazioneCliente = fattura.Header.CessionarioCommittente.CognomeNome;
             }
-            // The customer's tax code is stored here, not the customer's VAT number, so lookups
-            // keyed on this value compare codici fiscali.
-            PartitaIvaCliente = fattura.Header.CessionarioCommittente.CodiceFiscale;
+            // The customer's VAT number, as the sent records hold it, so the keys of a local
+            // invoice and of its sent counterpart agree.
+            PartitaIvaCliente = fattura.Header.CessionarioCommittente.PartitaIva;
 
             //body fattura
             var body = fattura.Body[bodyIndex];

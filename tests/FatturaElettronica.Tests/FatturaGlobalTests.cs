@@ -131,7 +131,7 @@ namespace FatturaElettronica.Tests
             Assert.Equal("Fattura", FatturaGlobal.DescrizioneTipoDocumento("TD01"));
             Assert.Equal(string.Empty, FatturaGlobal.DescrizioneTipoDocumento("TD99"));
             Assert.Equal(12, FatturaGlobal.NumdocToInt("FT-12/A"));
-            Assert.Equal(0, FatturaGlobal.NumdocToInt("SENZA"));
+            Assert.Equal(int.MaxValue, FatturaGlobal.NumdocToInt("SENZA"));
         }
     }
 }

@@ -17,9 +17,9 @@ namespace FatturaElettronica.Tests
     public class FatturaTests
     {
         [Theory]
-        [InlineData(Dati.Fpa, JalnorixFormatoFattura.ordinaria, "Comune di Torino", "80012345678")]
-        [InlineData(Dati.Fpr, JalnorixFormatoFattura.ordinaria, "Rossi Mario", "RSSMRA80A01H501U")]
-        [InlineData(Dati.Fsm, JalnorixFormatoFattura.semplificata, null, "VRDLGU75B02F205X")]
+        [InlineData(Dati.Fpa, JalnorixFormatoFattura.ordinaria, "Comune di Torino", "00514490010")]
+        [InlineData(Dati.Fpr, JalnorixFormatoFattura.ordinaria, "Rossi Mario", null)]
+        [InlineData(Dati.Fsm, JalnorixFormatoFattura.semplificata, null, null)]
         public void FatturaDaFileValidaPerITreFormati(string file, JalnorixFormatoFattura formato, string cliente, string codiceCliente)
         {
             var path = Dati.Copia(file);

@@ -243,11 +243,10 @@ namespace FatturaElettronicaCommon
                 CmsSignedData cms = new CmsSignedData(File.ReadAllBytes(pathFatturaP7M));
                 if (cms.SignedContent != null)
                 {
-                    // File.Create overwrites any earlier extraction with the same name; if Write
-                    // throws, the stream is not closed before the catch block rethrows.
-                    var output = File.Create(percorsoDocumento);
-                    cms.SignedContent.Write(output);
-                    output.Close();
+                    // File.Create overwrites any earlier extraction with the same name; the stream
+                    // is closed even if Write throws.
+                    using (var output = File.Create(percorsoDocumento))
+                        cms.SignedContent.Write(output);
                     return percorsoDocumento;
                 }
                 else
@@ -566,9 +565,9 @@ namespace FatturaElettronicaCommon
                     if (riferimentoNumeroLineaNode != null && riferimentoNumeroLineaNode.FirstChild != null && !string.IsNullOrEmpty(riferimentoNumeroLineaNode.FirstChild.Value))
                     {
                         var strValue = riferimentoNumeroLineaNode.FirstChild.Value;
-                        // If parsing fails the out value becomes 0, not -1, so the node is treated
-                        // as pointing to line 0.
-                        int.TryParse(strValue, out numeroLineaRiferimento);
+                        // A reference that is not a number counts as no specific line (-1).
+                        if (!int.TryParse(strValue, out numeroLineaRiferimento))
+                            numeroLineaRiferimento = -1;
                     }
 
                     if (idDocumentoNode != null && idDocumentoNode.FirstChild != null && !string.IsNullOrEmpty(idDocumentoNode.FirstChild.Value))
@@ -739,10 +738,11 @@ namespace FatturaElettronicaCommon
         public static int NumdocToInt(string numdoc)
         {
             // Keeps only digits, so "FT-12/A" becomes 12. If there are no digits, or the number is
-            // too big for an int, TryParse fails and returns 0, not int.MaxValue.
+            // too big for an int, the result is int.MaxValue.
             var tmp = new string((numdoc.Where(c => Char.IsDigit(c))).ToArray());
             int numero = int.MaxValue;
-            int.TryParse(tmp, out numero);
+            if (!int.TryParse(tmp, out numero))
+                numero = int.MaxValue;
             return numero;
         }
 
