@@ -352,11 +352,15 @@ namespace FatturaElettronicaViewer.ViewModel
             }
         }
 
+        private WebBrowser _browserStampa;
+
         public void BtnStampaReport_Click(object sender, RoutedEventArgs e)
         {
             // A Windows Forms WebBrowser is created without ever being shown. Printing waits for
-            // DocumentCompleted because the page cannot be printed until it has loaded.
-            WebBrowser wb = new WebBrowser();
+            // DocumentCompleted because the page cannot be printed until it has loaded. The
+            // browser of the previous print is released first.
+            _browserStampa?.Dispose();
+            WebBrowser wb = _browserStampa = new WebBrowser();
             wb.DocumentCompleted += webBrowser_DocumentCompleted;
             wb.DocumentText = _htmlPreview;
         }
@@ -389,49 +393,51 @@ namespace FatturaElettronicaViewer.ViewModel
 
         public async void BtnCreaReport_Click(object sender, RoutedEventArgs e)
         {
-            DateTime? filtroDataDocumentoInizio = null;
-            if (!string.IsNullOrEmpty(_filtroDataDocumentoInizio))
-            {
-                // A start date is taken from midnight and an end date up to 23:59:59, so both
-                // bounds include whole days. For example, 01/03/2024 to 01/03/2024 covers that
-                // entire day.
-                filtroDataDocumentoInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataDocumentoInizio));
-            }
-
-            DateTime? filtroDataDocumentoFine = null;
-            if (!string.IsNullOrEmpty(_filtroDataDocumentoFine))
-            {
-                filtroDataDocumentoFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataDocumentoFine));
-            }
-
-            DateTime? filtroDataInvRicInizio = null;
-            if (!string.IsNullOrEmpty(_filtroDataInvRicInizio))
-            {
-                filtroDataInvRicInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataInvRicInizio));
-            }
-
-            DateTime? filtroDataInvRicFine = null;
-            if (!string.IsNullOrEmpty(_filtroDataInvRicFine))
-            {
-                filtroDataInvRicFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataInvRicFine));
-            }
-
-            DateTime? filtroDataConsegnaInizio = null;
-            if (!string.IsNullOrEmpty(_filtroDataConsegnaInizio))
-            {
-                filtroDataConsegnaInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataConsegnaInizio));
-            }
-
-            DateTime? filtroDataConsegnaFine = null;
-            if (!string.IsNullOrEmpty(_filtroDataConsegnaFine))
-            {
-                filtroDataConsegnaFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataConsegnaFine));
-            }
-
-            inizioCaricamento();
-
+            // The dates are read inside the try, so a date still being typed (under six
+            // characters) is shown as an error instead of ending the program.
             try
             {
+                DateTime? filtroDataDocumentoInizio = null;
+                if (!string.IsNullOrEmpty(_filtroDataDocumentoInizio))
+                {
+                    // A start date is taken from midnight and an end date up to 23:59:59, so both
+                    // bounds include whole days. For example, 01/03/2024 to 01/03/2024 covers that
+                    // entire day.
+                    filtroDataDocumentoInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataDocumentoInizio));
+                }
+
+                DateTime? filtroDataDocumentoFine = null;
+                if (!string.IsNullOrEmpty(_filtroDataDocumentoFine))
+                {
+                    filtroDataDocumentoFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataDocumentoFine));
+                }
+
+                DateTime? filtroDataInvRicInizio = null;
+                if (!string.IsNullOrEmpty(_filtroDataInvRicInizio))
+                {
+                    filtroDataInvRicInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataInvRicInizio));
+                }
+
+                DateTime? filtroDataInvRicFine = null;
+                if (!string.IsNullOrEmpty(_filtroDataInvRicFine))
+                {
+                    filtroDataInvRicFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataInvRicFine));
+                }
+
+                DateTime? filtroDataConsegnaInizio = null;
+                if (!string.IsNullOrEmpty(_filtroDataConsegnaInizio))
+                {
+                    filtroDataConsegnaInizio = DateTime.Parse(string.Format("{0} 00:00:00", _filtroDataConsegnaInizio));
+                }
+
+                DateTime? filtroDataConsegnaFine = null;
+                if (!string.IsNullOrEmpty(_filtroDataConsegnaFine))
+                {
+                    filtroDataConsegnaFine = DateTime.Parse(string.Format("{0} 23:59:59", _filtroDataConsegnaFine));
+                }
+
+                inizioCaricamento();
+
                 // A new token source is created for each run. BtnInterrompi_Click cancels the
                 // latest one, and it is null until the first report is requested.
                 _taskCancellation = new CancellationTokenSource();
@@ -578,12 +584,12 @@ namespace FatturaElettronicaViewer.ViewModel
         /// </summary>
         private string parseDate(string data)
         {
-            if (data.Length == 6)
+            if (data.Length == 6 && data.All(char.IsDigit))
             {
                 data = string.Format("{0}/{1}/20{2}", data.Substring(0, 2), data.Substring(2, 2), data.Substring(4, 2));
             }
 
-            if (data.Length == 8)
+            if (data.Length == 8 && data.All(char.IsDigit))
             {
                 data = string.Format("{0}/{1}/{2}", data.Substring(0, 2), data.Substring(2, 2), data.Substring(4, 4));
             }

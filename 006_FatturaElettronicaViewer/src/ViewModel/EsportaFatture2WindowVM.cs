@@ -264,24 +264,24 @@ namespace FatturaElettronicaViewer.ViewModel
 
         /// <summary>
         /// Normalises a typed date: six digits "010224" become "01/02/2024" (century forced to 20),
-        /// eight digits "01022024" become "01/02/2024". Only the length is checked before slicing,
-        /// so any 6 or 8 characters are split this way. A null value would fail on the Length
-        /// access.
+        /// eight digits "01022024" become "01/02/2024". Only text of digits alone is split this way.
+        /// A null value would fail on the Length access.
         /// </summary>
         private string parseDate(string data)
         {
             // data gg/mm/aa
-            if (data.Length == 6)
+            if (data.Length == 6 && data.All(char.IsDigit))
                 data = $"{data.Substring(0, 2)}/{data.Substring(2, 2)}/20{data.Substring(4, 2)}";
 
             // data gg/mm/aaaa
-            if (data.Length == 8)
+            if (data.Length == 8 && data.All(char.IsDigit))
                 data = $"{data.Substring(0, 2)}/{data.Substring(2, 2)}/{data.Substring(4, 4)}";
 
-            // Reached both by untouched input of length 7 or 9+ and by the two rewrites above;
-            // such text is kept as typed if DateTime.TryParse accepts it under the current
-            // culture, otherwise the field is cleared. Text shorter than 6 characters, including
-            // an empty string, is returned unchanged so a partial entry survives while typing.
+            // Reached both by untouched input (digits of length 7 or 9+, or text with separators)
+            // and by the two rewrites above; such text is kept as typed if DateTime.TryParse
+            // accepts it under the current culture, otherwise the field is cleared. Text shorter
+            // than 6 characters, including an empty string, is returned unchanged so a partial
+            // entry survives while typing.
             if (data.Length >= 6)
             {
                 if (DateTime.TryParse(data, out var date))

@@ -727,6 +727,8 @@ namespace FatturaElettronicaViewer.ViewModel
                         }
                         catch(Exception ex)
                         {
+                            // The next refresh loads the list again.
+                            _fattureDaInviare = null;
                             fineCaricamento();
                             await showMessageAsync("Errore", ex.Message, MessageDialogStyle.Affirmative);
                             return;

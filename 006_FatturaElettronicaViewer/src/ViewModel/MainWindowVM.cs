@@ -370,7 +370,9 @@ namespace FatturaElettronicaViewer.ViewModel
             IsFinestraOffuscata = false;
 
             // Remembers the selected profile by VAT number before the list is rebuilt. After the
-            // rebuild, that profile is reselected on its to-send view, or else the first profile.
+            // rebuild, that profile is reselected on its to-send view (sent view without sending),
+            // or else the first profile.
+            TipoMenuItem tipoItem = FatturaGlobal.ConInvio ? TipoMenuItem.DaInviare : TipoMenuItem.Inviate;
             MenuItem selectedMenu = null;
             MenuItem selectedsubMenu = null;
             var expMenu = ListaProfili.Where(p => p.IsExpanded);
@@ -395,14 +397,14 @@ namespace FatturaElettronicaViewer.ViewModel
                 selectedMenu = ListaProfili.SingleOrDefault(p => p.ProfiloUtente.PartitaIva == piva);
                 if (selectedMenu != null)
                 {
-                    selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == TipoMenuItem.DaInviare);
+                    selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == tipoItem);
                 }
                 else
                 {
                     selectedMenu = ListaProfili.FirstOrDefault();
                     if (selectedMenu != null)
                     {
-                        selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == TipoMenuItem.DaInviare);
+                        selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == tipoItem);
                     }
                 }
             }
@@ -411,7 +413,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 selectedMenu = ListaProfili.FirstOrDefault();
                 if (selectedMenu != null)
                 {
-                    selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == TipoMenuItem.DaInviare);
+                    selectedsubMenu = selectedMenu.Items.SingleOrDefault(it => it.TipoItem == tipoItem);
                 }
             }
             if (selectedMenu != null && selectedsubMenu != null)
@@ -535,8 +537,9 @@ namespace FatturaElettronicaViewer.ViewModel
                 fatturaHtml = fatturaHtml.Replace("<span class=\"dataricezione-placeholder\"></span>", dataOraRicezione);
 
                 // DocumentText loads asynchronously, so the print dialog can open only from
-                // DocumentCompleted.
-                System.Windows.Forms.WebBrowser wb = new System.Windows.Forms.WebBrowser();
+                // DocumentCompleted. The browser of the previous print is released first.
+                _browserStampa?.Dispose();
+                System.Windows.Forms.WebBrowser wb = _browserStampa = new System.Windows.Forms.WebBrowser();
                 wb.DocumentCompleted += webBrowser_DocumentCompleted;
                 wb.DocumentText = fatturaHtml;
             }
@@ -618,6 +621,9 @@ namespace FatturaElettronicaViewer.ViewModel
 
             return notificaHtml;
         }
+
+        private System.Windows.Forms.WebBrowser _browserStampa;
+
         private void webBrowser_DocumentCompleted(object sender, System.Windows.Forms.WebBrowserDocumentCompletedEventArgs e)
         {
             // Writes the per-user page setup used by the WebBrowser control's printing. Header and
@@ -703,7 +709,14 @@ namespace FatturaElettronicaViewer.ViewModel
             if (result == true)
             {
                 string filepath = dlg.FileName;
-                File.Copy(filePathFattura, filepath, true);
+                try
+                {
+                    File.Copy(filePathFattura, filepath, true);
+                }
+                catch (Exception ex)
+                {
+                    await showMessageAsync("Errore esportazione fattura", ex.Message);
+                }
             }
         }
 
