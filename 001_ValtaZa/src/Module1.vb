@@ -211,7 +211,7 @@ Module Module1
         Try
             ' Logout posts an empty JSON object, {}, to the same endpoint as login, but with the
             ' session cookies from login.
-            Dim logoutResp = metodoPost(_wwwServer & "api.php/", JsonConvert.SerializeObject(New Object), _cookieContainer)
+            metodoPost(_wwwServer & "api.php/", JsonConvert.SerializeObject(New Object), _cookieContainer)
             Console.WriteLine("Logged Out")
         Catch ex As Exception
             Throw New Exception(ex.Message)
