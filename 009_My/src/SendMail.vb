@@ -158,7 +158,6 @@ Module SendMail
                     ' value throws and is caught below.
                     client.Port = DatiMessaggio.Port
                     client.Host = DatiMessaggio.Server
-                    messaggio = New System.Net.Mail.MailMessage()
                     messaggio.From = New System.Net.Mail.MailAddress(DatiMessaggio.Mittente)
                     ' Several recipients are separated by ";" and each is added on its own;
                     ' MailAddressCollection gets one address per Add call.
@@ -280,7 +279,7 @@ Module SendMail
             ' Only checks that -f, -s and -t were given. Whether they got a value is checked after
             ' the second pass.
             If Not mittente Or Not server Or Not destinatario Then
-                Console.WriteLine("Non sono stati impostati tutti i parametri fondamentali!", MsgBoxStyle.Critical, "Errore")
+                Console.WriteLine("Non sono stati impostati tutti i parametri fondamentali!")
                 Return False
             End If
 
