@@ -458,8 +458,8 @@ namespace FatturaElettronicaViewer.ViewModel
                 FatturaOrdinaria fatt = _fatturaSelezionata.GetFatturaOrdinaria();
                 FatturaSemplificata fattSem = _fatturaSelezionata.GetFatturaSemplificata();
                 // Same temp-file sequence as the preview. The file is overwritten on every print.
-                string tempFilexsl = Path.Combine(FatturaGlobal.TempPath, "TempPreview.xml");
-                using (var writer = XmlWriter.Create(tempFilexsl, new XmlWriterSettings { Indent = true }))
+                string tempFileXml = Path.Combine(FatturaGlobal.TempPath, "TempPreview.xml");
+                using (var writer = XmlWriter.Create(tempFileXml, new XmlWriterSettings { Indent = true }))
                 {
                     if (fatt != null)
                         fatt.WriteXml(writer);
@@ -478,7 +478,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     transformFilename = "FoglioStileMinisteriale.xsl";
                 }
                 string transformPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, transformFilename);
-                string xmlCont = File.ReadAllText(tempFilexsl);
+                string xmlCont = File.ReadAllText(tempFileXml);
                 string transCont = File.ReadAllText(transformPath);
 
                 string html = _logic.CreaHtml(xmlCont, transCont);
@@ -2065,8 +2065,8 @@ namespace FatturaElettronicaViewer.ViewModel
 
             // The preview and printing both use the same temp file, TempPreview.xml. It is
             // written, optionally rewritten by ASWParseFattXmlFile, and then read back.
-            string tempFilexsl = Path.Combine(FatturaGlobal.TempPath, "TempPreview.xml");
-            using (var writer = XmlWriter.Create(tempFilexsl, new XmlWriterSettings { Indent = true }))
+            string tempFileXml = Path.Combine(FatturaGlobal.TempPath, "TempPreview.xml");
+            using (var writer = XmlWriter.Create(tempFileXml, new XmlWriterSettings { Indent = true }))
             {
                 if (fattOrd != null)
                     fattOrd.WriteXml(writer);
@@ -2087,7 +2087,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 transformFilename = "FoglioStileMinisteriale.xsl";
             }
             string transformPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, transformFilename);
-            string xmlCont = File.ReadAllText(tempFilexsl);
+            string xmlCont = File.ReadAllText(tempFileXml);
             string transCont = File.ReadAllText(transformPath);
 
             string html = _logic.CreaHtml(xmlCont, transCont);
