@@ -784,28 +784,28 @@ namespace FatturaElettronicaViewer.ViewModel
         {
             if (e != null && e.OriginalSource != null && e.OriginalSource.GetType() == typeof(TextBlock))
             {
-                var textBox = (TextBlock)e.OriginalSource;
+                var textBlock = (TextBlock)e.OriginalSource;
                 // Walks up a fixed DataGrid visual tree: cell, cells panel, items presenter, cells
                 // presenter, selective scrolling grid, border, row. The casts assume this exact
                 // template.
-                if (textBox.Parent?.GetType() == typeof(DataGridCell))
+                if (textBlock.Parent?.GetType() == typeof(DataGridCell))
                 {
-                    var preso = VisualTreeHelper.GetParent((DataGridCell)textBox.Parent);
-                    if (preso != null)
+                    var cellsPanel = VisualTreeHelper.GetParent((DataGridCell)textBlock.Parent);
+                    if (cellsPanel != null)
                     {
-                        var celpaneltemp = VisualTreeHelper.GetParent((DataGridCellsPanel)preso);
-                        if (celpaneltemp != null)
+                        var itemsPresenter = VisualTreeHelper.GetParent((DataGridCellsPanel)cellsPanel);
+                        if (itemsPresenter != null)
                         {
-                            var celpres = VisualTreeHelper.GetParent((ItemsPresenter)celpaneltemp);
-                            if (celpres != null)
+                            var cellsPresenter = VisualTreeHelper.GetParent((ItemsPresenter)itemsPresenter);
+                            if (cellsPresenter != null)
                             {
-                                var rowCell = VisualTreeHelper.GetParent((DataGridCellsPresenter)celpres);
-                                if (rowCell != null)
+                                var scrollingGrid = VisualTreeHelper.GetParent((DataGridCellsPresenter)cellsPresenter);
+                                if (scrollingGrid != null)
                                 {
-                                    var bodyGridtemp = VisualTreeHelper.GetParent((SelectiveScrollingGrid)rowCell);
-                                    if (bodyGridtemp != null)
+                                    var border = VisualTreeHelper.GetParent((SelectiveScrollingGrid)scrollingGrid);
+                                    if (border != null)
                                     {
-                                        var rowtemp = VisualTreeHelper.GetParent((Border)bodyGridtemp);
+                                        var rowtemp = VisualTreeHelper.GetParent((Border)border);
                                         if (rowtemp != null)
                                         {
                                             var row = (DataGridRow)rowtemp;
