@@ -463,10 +463,9 @@ namespace FatturaElettronicaViewer.ViewModel
                 string xmlTempPath = System.IO.Path.Combine(FatturaGlobal.TempPath, "TempReport.xml");
                 // The report is written to a temporary XML file and read back, so each run
                 // overwrites TempReport.xml.
-                string xmlText = xmlTempPath;
                 XmlWriterSettings outputSettings = new XmlWriterSettings();
                 outputSettings.Indent = true;
-                using (XmlWriter writer = XmlWriter.Create(xmlText, outputSettings))
+                using (XmlWriter writer = XmlWriter.Create(xmlTempPath, outputSettings))
                 {
                     report.WriteXml(writer);
                     writer.Close();
@@ -478,9 +477,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
                 // The HTML comes from applying FoglioStileReport.xsl, found next to the
                 // executable, to the report XML.
-                string html = _logic.CreaHtml(xmlString, xslString);
-
-                HtmlPreview = html;
+                HtmlPreview = _logic.CreaHtml(xmlString, xslString);
             }
             catch (System.Exception ex)
             {

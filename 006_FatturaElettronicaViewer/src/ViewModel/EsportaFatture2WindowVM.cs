@@ -321,9 +321,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 NegativeButtonText = negativeButtonText
             };
 
-            MessageDialogResult dialogResult = MessageDialogResult.Canceled;
-            dialogResult = await MahApps.Metro.Controls.Dialogs.DialogManager.ShowMessageAsync(_window, titolo, messaggio, dialogStyle, settings);
-            return dialogResult;
+            return await MahApps.Metro.Controls.Dialogs.DialogManager.ShowMessageAsync(_window, titolo, messaggio, dialogStyle, settings);
         }
     }
 }

@@ -113,7 +113,7 @@ namespace FatturaElettronicaViewer.ViewModel
         {
             this._window.Loaded += windowLoaded;
             this.BtnSincronizzaClick = new CommandBase(btnSincronizzaClickExecute, (p) => { return true; });
-            this.BtnAggiornaInviateClick = new CommandBase(btnAggiornaInviateClickExecute, (p) => { return true; }); ;
+            this.BtnAggiornaInviateClick = new CommandBase(btnAggiornaInviateClickExecute, (p) => { return true; });
             this.BtnDownloadInviateClick = new CommandBase(btnDownloadInviateClickExecute, (p) => { return true; });
             this.BtnDownloadRicevuteClick = new CommandBase(btnDownloadRicevuteClickExecute, (p) => { return true; });
             this.BtnImpostazioniClick = new CommandBase(btnImpostazioniClickExecute, (p) => { return true; });
@@ -481,8 +481,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 string xmlCont = File.ReadAllText(tempFileXml);
                 string transCont = File.ReadAllText(transformPath);
 
-                string html = _logic.CreaHtml(xmlCont, transCont);
-                string fatturaHtml = html;
+                string fatturaHtml = _logic.CreaHtml(xmlCont, transCont);
 
                 string notificaHtml = string.Empty;
                 string dataOraRicezione = string.Empty;
@@ -1151,7 +1150,7 @@ namespace FatturaElettronicaViewer.ViewModel
                 _htmlPreview = value;
                 // Visibility is derived from content. Any HTML other than the empty base page
                 // shows the preview.
-                IsPreviewVisibile = _htmlPreview == BaseHtmlPreview ? false : true;
+                IsPreviewVisibile = _htmlPreview != BaseHtmlPreview;
                 RaisePropertyChanged(PROP_HtmlPreview);
             }
         }
@@ -2090,8 +2089,7 @@ namespace FatturaElettronicaViewer.ViewModel
             string xmlCont = File.ReadAllText(tempFileXml);
             string transCont = File.ReadAllText(transformPath);
 
-            string html = _logic.CreaHtml(xmlCont, transCont);
-            HtmlPreview = html;
+            HtmlPreview = _logic.CreaHtml(xmlCont, transCont);
 
             RaisePropertyChanged(PROP_NumeroAllegati);
             RaisePropertyChanged(PROP_AllegatiPresenti);
@@ -2239,7 +2237,7 @@ namespace FatturaElettronicaViewer.ViewModel
 
             var res = await DialogManager.ShowMessageAsync(_window, titolo, messaggio, dialogStyle, settings);
 
-            IsPreviewVisibile = previousPreviewStatus == true ? true : false;
+            IsPreviewVisibile = previousPreviewStatus;
             return res;
         }
 
