@@ -1660,7 +1660,7 @@ namespace FatturaElettronicaViewer.ViewModel
             }
             else
             {
-                AnnoSelezionato = anni.ElementAt<int>(0);
+                AnnoSelezionato = anni.ElementAt(0);
             }
         }
 
@@ -1765,42 +1765,42 @@ namespace FatturaElettronicaViewer.ViewModel
                     // invoices of that month are listed.
                     if (MeseSelezionato == 0)
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneCliente).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneCliente).Distinct()).ToList();
                     }
                     else
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneCliente).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneCliente).Distinct()).ToList();
                     }
                     break;
                 case TipoMenuItem.Inviate:
                     LblCercaClienteFornitore = "Filtro Clienti: ";
                     if (MeseSelezionato == 0)
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneCliente).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneCliente).Distinct()).ToList();
                     }
                     else
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneCliente).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneCliente).Distinct()).ToList();
                     }
                     break;
                 case TipoMenuItem.Ricevute:
                     LblCercaClienteFornitore = "Filtro Fornitori: ";
                     if (MeseSelezionato == 0)
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneFornitore).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Select(d => d.DenominazioneFornitore).Distinct()).ToList();
                     }
                     else
                     {
-                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneFornitore).Distinct()).ToList<string>();
+                        nominativi = nominativi.Concat(MetadataFatture.Where(d => d.Mese == MeseSelezionato).Select(d => d.DenominazioneFornitore).Distinct()).ToList();
                     }
                     break;
                 default:
                     break;
             }
-            nominativi = nominativi.OrderBy(c => c).ToList<string>();
+            nominativi = nominativi.OrderBy(c => c).ToList();
             // "TUTTI" is always the first entry. ClienteFornitoreSelezionato maps it back to "",
             // which means no name filter.
-            nominativi = new List<string> { "TUTTI" }.Concat(nominativi).ToList<string>();
+            nominativi = new List<string> { "TUTTI" }.Concat(nominativi).ToList();
             ListaClientiFornitori.Clear();
             foreach (var cliFor in nominativi)
             {
@@ -1965,10 +1965,10 @@ namespace FatturaElettronicaViewer.ViewModel
             // date, newest first, then by the numeric part of the document number, highest first.
             // Example: an unread invoice dated in March comes before a read invoice dated in May.
             data = data
-                    .OrderBy<FatturaMetadata, bool>(d => d.Letta)
-                    .ThenByDescending<FatturaMetadata, DateTime>(d => d.DataDocumentoDT)
-                    .ThenByDescending<FatturaMetadata, int>(d => numdocToInt(d.NumeroDocumento))
-                    .ToList<FatturaMetadata>();
+                    .OrderBy(d => d.Letta)
+                    .ThenByDescending(d => d.DataDocumentoDT)
+                    .ThenByDescending(d => numdocToInt(d.NumeroDocumento))
+                    .ToList();
             MetadataFatture.Clear();
             foreach (var i in data)
             {
