@@ -156,7 +156,7 @@ namespace FatturaElettronicaViewer.ViewModel
         }
 
         /// <summary>
-        /// The send/receive date range is hidden only when NonAccettate is selected.
+        /// The send/receive date range is hidden only when ConErrore is selected.
         /// </summary>
         public bool FiltroDataInvRicVisibile { get => _statoFatturaFiltroSel != StatoFatturaFiltro.ConErrore; }
 

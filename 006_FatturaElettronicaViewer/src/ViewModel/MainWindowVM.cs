@@ -1009,7 +1009,7 @@ namespace FatturaElettronicaViewer.ViewModel
                     return;
                 }
                 _fatturaSelezionata = value;
-                // Each new selection returns the preview to the association stylesheet. The field
+                // Each new selection returns the preview to the AssoSoftware stylesheet. The field
                 // is set directly, so the preview is loaded once, below.
                 _tipoPreview = TipoPreview.Default;
                 RaisePropertyChanged(() => TipoPreview);
@@ -2160,7 +2160,7 @@ namespace FatturaElettronicaViewer.ViewModel
             }
             var statoRicevuta = true;
             // The read/printed filter runs in every view, but the selector is shown only for
-            // received invoices. Switching profile or view resets it to Tutti.
+            // received invoices. Switching profile or view resets it to Tutte.
             switch (_statoFatturaRicevutaFiltroSel)
             {
                 case StatoFatturaRicevutaFiltro.Lette:
