@@ -162,13 +162,13 @@ namespace FatturaElettronicaViewer.ViewModel
             {
                 // A first command-line argument is taken as a profile VAT number. That profile
                 // opens on its to-send view, which exists only when sending is enabled.
-                MenuItem seledtMenu = ListaProfili.SingleOrDefault(p => p.ProfiloUtente.PartitaIva == cmdArgs[1]);
-                if (seledtMenu != null)
+                MenuItem selMenu = ListaProfili.SingleOrDefault(p => p.ProfiloUtente.PartitaIva == cmdArgs[1]);
+                if (selMenu != null)
                 {
-                    MenuItem selSubMenu = seledtMenu.Items.SingleOrDefault(m => m.TipoItem == TipoMenuItem.DaInviare);
+                    MenuItem selSubMenu = selMenu.Items.SingleOrDefault(m => m.TipoItem == TipoMenuItem.DaInviare);
                     if (selSubMenu != null)
                     {
-                        selectProfilo(seledtMenu, selSubMenu);
+                        selectProfilo(selMenu, selSubMenu);
                     }
                 }
             }
