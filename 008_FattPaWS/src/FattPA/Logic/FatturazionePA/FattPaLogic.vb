@@ -55,7 +55,7 @@ Public Class FattPaLogic
                 Catch ex As Exception
                     ' The error is shown and turned into a KO response, so the log records the
                     ' failed attempt.
-                    Dim result As MsgBoxResult = MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
+                    MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
                     response.returnCode = RETURN_CODE_KO
                     response.description = ex.Message
 
@@ -79,7 +79,7 @@ Public Class FattPaLogic
             Try
                 UpdateListaFatureInviate()
             Catch ex As Exception
-                Dim result As MsgBoxResult = MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
+                MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
             End Try
         End If
 
@@ -112,7 +112,7 @@ Public Class FattPaLogic
             Try
                 UpdateListaFatureInviate()
             Catch ex As Exception
-                Dim result As MsgBoxResult = MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
+                MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Errore")
             End Try
         End If
         Return response
@@ -129,7 +129,7 @@ Public Class FattPaLogic
         path = path & "\" & LogDir
 
         ' CreateDirectory does nothing if the log folder already exists.
-        Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(path)
+        IO.Directory.CreateDirectory(path)
 
         path = path & "\" & fatt.FileName & ".log"
 
@@ -252,10 +252,6 @@ Public Class FattPaLogic
             While Not r.EndOfStream
 
                 line = r.ReadLine()
-
-                If line.Contains("Return Code: ") Then
-                    Dim returnCode As String = line.Substring(13).Trim()
-                End If
 
                 If line.Contains("Nome file fattureonline:") Then
                     uploadFilename = line.Substring(25).Trim()
@@ -422,7 +418,7 @@ Public Class FattPaLogic
         'Tenta caricamento percorso predefinito
         If Not IO.File.Exists(inifile) Then
 
-            Dim result = MsgBox("File di configurazione predefinito non trovato: " & vbCrLf & "Selezionare un file .ini", MsgBoxStyle.Exclamation, "Selezione file di configurazione")
+            MsgBox("File di configurazione predefinito non trovato: " & vbCrLf & "Selezionare un file .ini", MsgBoxStyle.Exclamation, "Selezione file di configurazione")
 
 
             Dim fileDialog As New OpenFileDialog
@@ -518,14 +514,14 @@ Public Class FattPaLogic
         ' function returns False.
         If Not IO.Directory.Exists(newUserPath) Then
 
-            Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(newUserPath)
+            IO.Directory.CreateDirectory(newUserPath)
 
             ' dd_MM_yyyy uses underscores because slashes are not allowed in folder names.
             Dim formattedDate = String.Format("{0:dd_MM_yyyy}", DateTime.Now)
 
             Dim newPath As String = newUserPath & "\" & formattedDate
             Dim newInipath As String = newUserPath & "\Settings.INI"
-            Dim di2 As IO.DirectoryInfo = IO.Directory.CreateDirectory(newPath)
+            IO.Directory.CreateDirectory(newPath)
 
             ' The template ini is resolved against the current working directory. An existing copy
             ' in the user folder is overwritten.
