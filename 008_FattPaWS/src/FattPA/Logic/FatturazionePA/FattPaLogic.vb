@@ -16,8 +16,8 @@ Namespace FattPA.Logic.FatturazionePA
 Public Class FattPaLogic
     Private mySvc As FattPaWS.UploadServiceClient
 
-    'Restituisce la risposta JSON della lista centralizzata delle fatture inviate
-    Private responseListJSON As FattPaWS.returnFatturaPaSummary
+    'Restituisce la risposta della lista centralizzata delle fatture inviate
+    Private responseList As FattPaWS.returnFatturaPaSummary
 
 
     Public Sub New()
@@ -272,10 +272,10 @@ Public Class FattPaLogic
     Public Function ListaFattureInviate() As FattPaWS.returnFatturaPaSummary
         ' The list is fetched only while fatturapalist is Nothing. After that, the cached copy is
         ' returned until an OK upload refreshes it.
-        If responseListJSON Is Nothing Then
-            responseListJSON = New FattPaWS.returnFatturaPaSummary
+        If responseList Is Nothing Then
+            responseList = New FattPaWS.returnFatturaPaSummary
         End If
-        If responseListJSON.fatturapalist Is Nothing Then
+        If responseList.fatturapalist Is Nothing Then
             Try
                 LoadListaFattureInviate()
             Catch ex As Exception
@@ -283,7 +283,7 @@ Public Class FattPaLogic
             End Try
         End If
 
-        Return responseListJSON
+        Return responseList
     End Function
 
 
@@ -300,17 +300,17 @@ Public Class FattPaLogic
             OperationContext.Current.OutgoingMessageProperties _
                   (HttpRequestMessageProperty.Name) = httpRequestProperty
 
-            ' responseListJSON is replaced before the return code is checked. After a KO the
+            ' responseList is replaced before the return code is checked. After a KO the
             ' failed response stays cached. If its list is Nothing, the next ListaFattureInviate
             ' call asks the service again.
-            responseListJSON = mySvc.ListFatturaPA()
+            responseList = mySvc.ListFatturaPA()
         End Using
 
 
-        If responseListJSON.returnCode <> RETURN_CODE_OK Then
+        If responseList.returnCode <> RETURN_CODE_OK Then
             Throw New Exception("Errore stato fattura. " & _
-                  "Codice: " & responseListJSON.returnCode & _
-                  " Esito: " & responseListJSON.description)
+                  "Codice: " & responseList.returnCode & _
+                  " Esito: " & responseList.description)
         End If
 
 
@@ -329,14 +329,14 @@ Public Class FattPaLogic
             OperationContext.Current.OutgoingMessageProperties _
                   (HttpRequestMessageProperty.Name) = httpRequestProperty
 
-            responseListJSON = mySvc.ListFatturaPA()
+            responseList = mySvc.ListFatturaPA()
         End Using
 
 
-        If responseListJSON.returnCode <> RETURN_CODE_OK Then
+        If responseList.returnCode <> RETURN_CODE_OK Then
             Throw New Exception("Errore stato fattura. " & _
-                  "Codice: " & responseListJSON.returnCode & _
-                  " Esito: " & responseListJSON.description)
+                  "Codice: " & responseList.returnCode & _
+                  " Esito: " & responseList.description)
         End If
 
 
