@@ -216,7 +216,6 @@ Public Class AllegatoWindowVM
 
     'codifica un file passato per parametro in una stringa in base64
     Public Function EncodeWithString(ByVal inputFileName As String) As String
-        Dim numBytesRead As Long
         Dim fileContents() As Byte
         Dim outStr As String
 
@@ -227,7 +226,7 @@ Public Class AllegatoWindowVM
             'leggi il contenuto del file nella stringa di byte
             ReDim fileContents(inFile.Length - 1)
             ' The file is read with a single call.
-            numBytesRead = inFile.Read(fileContents, 0, inFile.Length)
+            inFile.Read(fileContents, 0, inFile.Length)
             inFile.Close()
         Catch ex As Exception
             Console.WriteLine("{0}", ex.Message)

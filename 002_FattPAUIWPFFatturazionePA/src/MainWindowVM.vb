@@ -217,8 +217,6 @@ Public Class MainWindowVM
         Dim w As New SettingsWindow
         w.ShowDialog()
 
-        Dim ini As IniFile = GlobalFattPA.IniFile
-
         Try
 
             LoadListaFile()
@@ -260,8 +258,6 @@ Public Class MainWindowVM
         Dim w As New AllegatoWindow(SelectedItem)
         w.ShowDialog()
 
-        Dim ini As IniFile = GlobalFattPA.IniFile
-
         Try
 
             LoadListaFile()
@@ -274,8 +270,6 @@ Public Class MainWindowVM
     End Sub
 
     Public Sub BtnRimuoviAllegato_Click()
-        Dim ini As IniFile = GlobalFattPA.IniFile
-
         Try
             _selectedItem.RimuoviAllegato()
 

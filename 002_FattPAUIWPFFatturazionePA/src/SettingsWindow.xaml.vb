@@ -69,7 +69,6 @@ Public Class SettingsWindow
         Dim Paese As String = TxtPaese.Text.Trim()
         Dim Email As String = TxtEmail.Text.Trim()
         Dim PathFatture As String = TxtPathFatture.Text
-        Dim Criptato As Boolean = ChkCriptato.IsChecked.GetValueOrDefault
 
 
         If Username.Trim().Equals("") Or Password.Trim().Equals("") Or Piva.Trim().Equals("") Or
