@@ -174,7 +174,7 @@ Public Class MainWindowVM
                                                      ' Any checked invoice with a return code other than
                                                      ' "0000" marks the whole batch as failed. The
                                                      ' remaining invoices are still sent.
-                                                     If okResp.returnCode <> "0000" Then
+                                                     If okResp.returnCode <> GlobalFattPA.RETURN_CODE_OK Then
                                                          _respUploadOK = False
                                                      End If
 
