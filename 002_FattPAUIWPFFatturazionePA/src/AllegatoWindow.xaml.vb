@@ -37,9 +37,9 @@ Partial Public Class AllegatoWindow
         ' is shown.
         If Not _vm.CheckFilePath Then
             MsgBox("Scegliere un file", MsgBoxStyle.Exclamation, "Attenzione")
-        ElseIf Not _vm.CheckRegexNome Then
+        ElseIf Not _vm.CheckNome Then
             MsgBox("Il campo nome è obbligatorio e non può contenere i caratteri " + invalidChars, MsgBoxStyle.Exclamation, "Attenzione")
-        ElseIf Not _vm.CheckRegexDescrizione Then
+        ElseIf Not _vm.CheckDescrizione Then
             MsgBox("Im campo descrizione non può contenere i caratteri " + invalidChars, MsgBoxStyle.Exclamation, "Attenzione")
         Else
             If _vm.SalvaAllegato() Then

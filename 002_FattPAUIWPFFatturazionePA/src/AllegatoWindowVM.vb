@@ -169,7 +169,7 @@ Public Class AllegatoWindowVM
     ''' <summary>
     ''' The name is required and checked against the characters not allowed in file names.
     ''' </summary>
-    Public Function CheckRegexNome() As Boolean
+    Public Function CheckNome() As Boolean
         If String.IsNullOrEmpty(Me.Nome) Then
             Return False
         Else
@@ -181,7 +181,7 @@ Public Class AllegatoWindowVM
         End If
     End Function
 
-    Public Function CheckRegexDescrizione() As Boolean
+    Public Function CheckDescrizione() As Boolean
         ' The description is optional, so empty or Nothing counts as valid.
         If String.IsNullOrEmpty(Me.Descrizione) Then
             Return True
