@@ -1,6 +1,6 @@
 using FatturaElettronica.Semplificata.FatturaElettronicaBody;
 using System.Collections.Generic;
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaBody;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaBody;
 using ModelBody = FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody
@@ -10,14 +10,14 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody
     /// </summary>
     public class JalnorixFatturaBody
     {
-        public JalnorixFatturaBody(Header.FatturaElettronicaBody fatturaElettronicaBody)
+        public JalnorixFatturaBody(Ordinaria.FatturaElettronicaBody fatturaElettronicaBody)
         {
             DatiGeneraliDocumento = new ModelBody.JalnorixDatiGenerali.JalnorixDatiGeneraliDocumento(fatturaElettronicaBody.DatiGenerali.DatiGeneraliDocumento);
 
             // A fresh list is always created, so Allegati is empty rather than null when there are
             // no attachments; a null source collection still throws in the loop.
             Allegati = new List<ModelBody.JalnorixAllegati.JalnorixAllegati>();
-            foreach (Header.Allegati.Allegati allegati in fatturaElettronicaBody.Allegati)
+            foreach (Ordinaria.Allegati.Allegati allegati in fatturaElettronicaBody.Allegati)
             {
                 Allegati.Add(new ModelBody.JalnorixAllegati.JalnorixAllegati(allegati));
             }

@@ -1,5 +1,5 @@
 using FatturaElettronica.Semplificata.FatturaElettronicaHeader;
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaHeader;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaHeader;
 using ModelHeader = FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader
@@ -10,7 +10,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader
     /// </summary>
     public class JalnorixFatturaHeader
     {
-        public JalnorixFatturaHeader(Header.FatturaElettronicaHeader fatturaElettronicaHeader)
+        public JalnorixFatturaHeader(Ordinaria.FatturaElettronicaHeader fatturaElettronicaHeader)
         {
             CedentePrestatore = new ModelHeader.JalnorixCedentePrestatore.JalnorixCedentePrestatore(fatturaElettronicaHeader.CedentePrestatore);
             CessionarioCommittente = new ModelHeader.JalnorixCessionarioCommittente.JalnorixCessionarioCommittente(fatturaElettronicaHeader.CessionarioCommittente);

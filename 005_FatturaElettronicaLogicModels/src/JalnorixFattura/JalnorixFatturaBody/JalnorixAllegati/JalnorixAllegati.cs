@@ -1,4 +1,4 @@
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaBody.Allegati;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaBody.Allegati;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody.JalnorixAllegati
 {
@@ -13,7 +13,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody.Jal
 
         }
 
-        public JalnorixAllegati(Header.Allegati allegati)
+        public JalnorixAllegati(Ordinaria.Allegati allegati)
         {
             NomeAttachment = allegati.NomeAttachment;
             AlgoritmoCompressione = allegati.AlgoritmoCompressione;

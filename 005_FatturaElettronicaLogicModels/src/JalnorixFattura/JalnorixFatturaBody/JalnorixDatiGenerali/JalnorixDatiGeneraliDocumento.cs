@@ -1,5 +1,5 @@
 using System;
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaBody.DatiGenerali;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaBody.DatiGenerali;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody.JalnorixDatiGenerali
 {
@@ -8,7 +8,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaBody.Jal
     /// </summary>
     public class JalnorixDatiGeneraliDocumento
     {
-        public JalnorixDatiGeneraliDocumento(Header.DatiGeneraliDocumento datiGeneraliDocumento)
+        public JalnorixDatiGeneraliDocumento(Ordinaria.DatiGeneraliDocumento datiGeneraliDocumento)
         {
             TipoDocumento = datiGeneraliDocumento.TipoDocumento;
             Data = datiGeneraliDocumento.Data;

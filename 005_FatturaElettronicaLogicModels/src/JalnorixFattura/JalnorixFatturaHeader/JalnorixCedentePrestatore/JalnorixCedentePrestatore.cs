@@ -1,5 +1,5 @@
 using FatturaElettronica.Semplificata.FatturaElettronicaHeader.CedentePrestatore;
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.CedentePrestatore;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.CedentePrestatore;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.JalnorixCedentePrestatore
 {
@@ -8,7 +8,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.J
     /// </summary>
     public class JalnorixCedentePrestatore
     {
-        public JalnorixCedentePrestatore(Header.CedentePrestatore cedentePrestatore)
+        public JalnorixCedentePrestatore(Ordinaria.CedentePrestatore cedentePrestatore)
         {
             Denominazione = cedentePrestatore.DatiAnagrafici.Anagrafica.Denominazione;
             CognomeNome = cedentePrestatore.DatiAnagrafici.Anagrafica.CognomeNome;

@@ -1,5 +1,5 @@
 using FatturaElettronica.Semplificata.FatturaElettronicaHeader.CessionarioCommittente;
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.CessionarioCommittente;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.CessionarioCommittente;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.JalnorixCessionarioCommittente
 {
@@ -9,7 +9,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.J
     /// </summary>
     public class JalnorixCessionarioCommittente
     {
-        public JalnorixCessionarioCommittente(Header.CessionarioCommittente cessionarioCommittente)
+        public JalnorixCessionarioCommittente(Ordinaria.CessionarioCommittente cessionarioCommittente)
         {
             // Every intermediate object is dereferenced directly, so a missing DatiAnagrafici,
             // Anagrafica or IdFiscaleIVA throws here.

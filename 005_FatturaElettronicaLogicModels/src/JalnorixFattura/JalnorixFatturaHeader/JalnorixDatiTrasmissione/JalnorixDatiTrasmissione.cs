@@ -1,4 +1,4 @@
-using Header = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.DatiTrasmissione;
+using Ordinaria = FatturaElettronica.Ordinaria.FatturaElettronicaHeader.DatiTrasmissione;
 
 namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.JalnorixDatiTrasmissione
 {
@@ -7,7 +7,7 @@ namespace FatturaElettronicaLogic.Models.JalnorixFattura.JalnorixFatturaHeader.J
     /// </summary>
     public class JalnorixDatiTrasmissione
     {
-        public JalnorixDatiTrasmissione(Header.DatiTrasmissione datiTrasmissione)
+        public JalnorixDatiTrasmissione(Ordinaria.DatiTrasmissione datiTrasmissione)
         {
             FormatoTrasmissione = datiTrasmissione.FormatoTrasmissione;
         }
