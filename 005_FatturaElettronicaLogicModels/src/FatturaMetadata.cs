@@ -19,7 +19,7 @@ namespace FatturaElettronicaLogic.Models
         private JalnorixFattura.JalnorixFattura _fattura;
         private int _bodyIndex;
         private ValidationResult _validResult;
-        public int _numeroAllegati;
+        private int _numeroAllegati;
         private bool _letta;
         private bool _listaInviiBtnVisible = true;
 
