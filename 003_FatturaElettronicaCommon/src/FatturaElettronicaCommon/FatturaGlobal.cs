@@ -372,9 +372,9 @@ namespace FatturaElettronicaCommon
             if (optionalFields == null)
             {
                 var ordineList = doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/DatiDDT");
-                awsDatiDDTParser(doc, ordineList);
+                aswDatiDDTParser(doc, ordineList);
                 foreach (var tag in new[] { "DatiOrdineAcquisto", "DatiContratto", "DatiFattureCollegate" })
-                    awsDatiGeneraliParser(tag, doc, doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/" + tag));
+                    aswDatiGeneraliParser(tag, doc, doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiGenerali/" + tag));
             }
 
             //salva il documento xml
@@ -448,7 +448,7 @@ namespace FatturaElettronicaCommon
         /// For each DatiDDT it builds a text like "DDT 12 del 15/03/2024" and attaches it to the
         /// first detail line it references, or to line one when there are no references.
         /// </summary>
-        private static void awsDatiDDTParser(XmlDocument doc, XmlNodeList nodes)
+        private static void aswDatiDDTParser(XmlDocument doc, XmlNodeList nodes)
         {
             //1. cerco le linee documento 
             var dettagliLinea = doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiBeniServizi/DettaglioLinee");
@@ -542,7 +542,7 @@ namespace FatturaElettronicaCommon
         /// Same idea as the DDT case, but for one reference line per node. The text starts with
         /// OA*, CO* or FC* according to tag; any other tag leaves the text without a prefix.
         /// </summary>
-        private static void awsDatiGeneraliParser(string tag, XmlDocument doc, XmlNodeList nodes)
+        private static void aswDatiGeneraliParser(string tag, XmlDocument doc, XmlNodeList nodes)
         {
             //1. cerco le linee documento 
             var dettagliLinea = doc.XPath2SelectNodes("/*:FatturaElettronica/FatturaElettronicaBody/DatiBeniServizi/DettaglioLinee");
