@@ -411,13 +411,13 @@ namespace FatturaElettronicaCommon
                     numeriLinea.Add(intValue);
                 }
             }
-            for (int iii = 0; iii < ddtList.Count; iii++)
+            for (int i = 0; i < ddtList.Count; i++)
             {
                 int counter = 0;
-                var riferimentoNumeroLineaList = ddtList.Item(iii).XPath2SelectNodes("RiferimentoNumeroLinea");
-                for (int kkk = 0; kkk < riferimentoNumeroLineaList.Count; kkk++)
+                var riferimentoNumeroLineaList = ddtList.Item(i).XPath2SelectNodes("RiferimentoNumeroLinea");
+                for (int j = 0; j < riferimentoNumeroLineaList.Count; j++)
                 {
-                    var riferimentoNumeroLinea = riferimentoNumeroLineaList.Item(kkk);
+                    var riferimentoNumeroLinea = riferimentoNumeroLineaList.Item(j);
                     int intValue = -1;
                     var res = int.TryParse(riferimentoNumeroLinea.FirstChild.Value, out intValue);
                     // Values that do not parse as integers are left untouched.
@@ -430,13 +430,13 @@ namespace FatturaElettronicaCommon
                                 // Removing from the document does not shrink the list already
                                 // selected, so the index keeps walking over the nodes that were
                                 // originally found.
-                                ddtList.Item(iii).RemoveChild(riferimentoNumeroLinea);
+                                ddtList.Item(i).RemoveChild(riferimentoNumeroLinea);
                             }
                             counter++;
                         }
                         else
                         {
-                            ddtList.Item(iii).RemoveChild(riferimentoNumeroLinea);
+                            ddtList.Item(i).RemoveChild(riferimentoNumeroLinea);
                         }
                     }
                 }
