@@ -204,8 +204,7 @@ namespace FatturaElettronicaCommon
             if (anno == 0)
                 anno = DateTime.Now.Year;
 
-            var path = string.Empty;
-            path = Path.Combine(AziendePath, piva, "Backup", anno.ToString());
+            var path = Path.Combine(AziendePath, piva, "Backup", anno.ToString());
 
 
             if (!Directory.Exists(path))
